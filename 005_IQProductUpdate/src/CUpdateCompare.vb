@@ -1,0 +1,14 @@
+Public Class CUpdateCompare
+    Implements IComparer
+    Private ComparerX As New System.Collections.CaseInsensitiveComparer
+
+    ''' <summary>
+    ''' Letter case is ignored, so "abc" and "ABC" compare equal.
+    ''' </summary>
+    Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements System.Collections.IComparer.Compare
+        Dim Text1 As String = CType(x, String)
+        Dim Text2 As String = CType(y, String)
+
+        Return ComparerX.Compare(x, y)
+    End Function
+End Class
