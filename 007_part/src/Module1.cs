@@ -60,107 +60,107 @@ internal partial class Module1
 	[FixedAddressValueType]
 	internal unsafe static void* s_atExitLockHandle;
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#14", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#14", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern h* ConstructString(h* p0, h* p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#11", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#11", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void DestroyString(h* p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#3", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#3", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern sbyte* GetStringChars(h* p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#13", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#13", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern i* ConstructWString(i* p0, char* p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#19", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#19", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void DestroyWString(i* p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#6", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#6", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern char* GetWStringChars(i* p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "_local_unwind", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "_local_unwind", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void delete(void* p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??3@YAXPEAX@Z", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??3@YAXPEAX@Z", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void FreeMemory(void* p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#15", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#15", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern exception* ConstructException(exception* p0, exception* p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#12", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#12", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void DestroyException(exception* p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#5", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#5", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern h* ConstructString(h* p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#1", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#1", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern h* ConstructString(h* p0, sbyte* p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#18", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#18", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern i* ConstructWString(i* p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#8", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#8", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern i* ConstructWString(i* p0, i* p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#16", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#16", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern h* AssignString(h* p0, h* p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#4", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#4", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern i* AssignWString(i* p0, i* p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#7", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#7", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void ExchangeString(h* p0, h* p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#17", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "#17", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void ExchangeWString(i* p0, i* p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??2@YAPEAX_K@Z", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??2@YAPEAX_K@Z", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void* @new(ulong p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "__CxxQueryExceptionSize", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "__CxxQueryExceptionSize", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern int __CxxQueryExceptionSize();
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "__CxxDetectRethrow", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "__CxxDetectRethrow", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern int __CxxDetectRethrow(void* p0);
@@ -177,7 +177,7 @@ internal partial class Module1
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern i* QueryAVFolder(AVFolder* p0, i* p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "_CxxThrowException", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "_CxxThrowException", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void _CxxThrowException(void* p0, _s__ThrowInfo* p1);
@@ -186,46 +186,41 @@ internal partial class Module1
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern i* U8ToU16(i* p0, h* p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "__CxxUnregisterExceptionObject", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "__CxxUnregisterExceptionObject", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void __CxxUnregisterExceptionObject(void* p0, int p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "__CxxExceptionFilter", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "__CxxExceptionFilter", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern int __CxxExceptionFilter(void* p0, void* p1, int p2, void* p3);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "_invalid_parameter_noinfo", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "_invalid_parameter_noinfo", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern void _invalid_parameter_noinfo();
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "__CxxRegisterExceptionObject", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "__CxxRegisterExceptionObject", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern int __CxxRegisterExceptionObject(void* p0, void* p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "?what@exception@@UEBAPEBDXZ", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "?what@exception@@UEBAPEBDXZ", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern exception* ConstructException(exception* p0, sbyte** p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??0exception@@QEAA@XZ", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??0exception@@QEAA@XZ", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern exception* ConstructException(exception* p0);
-
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, ExactSpelling = true, SetLastError = true)]
-	[SuppressUnmanagedCodeSecurity]
-	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
-	public static extern uint GetCurrentThreadId();
 
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void* _getFiberPtrId();
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "_crt_debugger_hook", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "_crt_debugger_hook", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern void _amsg_exit(int p0);
@@ -234,62 +229,62 @@ internal partial class Module1
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern void __security_init_cookie();
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "Sleep", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "Sleep", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern void Sleep(uint p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??_DEBUG_STREAM_FLAG@@YXXZ", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??_DEBUG_STREAM_FLAG@@YXXZ", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern void ThrowModuleLoadException(string p0, Exception p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??_EDEBUG_STREAM_FLAG@@YXXZ", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??_EDEBUG_STREAM_FLAG@@YXXZ", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern void ThrowModuleLoadException(string p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??nh_free_dbg_lk", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??nh_free_dbg_lk", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern void RaiseModuleLoadError();
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??_FDEBUG_STREAM_FLAG@@YXXZ", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??_FDEBUG_STREAM_FLAG@@YXXZ", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern void ThrowNestedModuleLoadException(Exception p0, Exception p1);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??_GDEBUG_STREAM_FLAG@@YXXZ", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??_GDEBUG_STREAM_FLAG@@YXXZ", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern void RegisterModuleUninitializer(EventHandler p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "_CRT_INIT", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "_CRT_INIT", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern void _cexit();
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??009DEBUG_STREAM_FLAG@@YAXXZ", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??009DEBUG_STREAM_FLAG@@YAXXZ", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern int __FrameUnwindFilter(_EXCEPTION_POINTERS* p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "terminate", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "terminate", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern void terminate();
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??004DEBUG_STREAM_FLAG@@YAXXZ", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??004DEBUG_STREAM_FLAG@@YAXXZ", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void* _encode_pointer(void* p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??005DEBUG_STREAM_FLAG@@YAXXZ", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??005DEBUG_STREAM_FLAG@@YAXXZ", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void* _decode_pointer(void* p0);
 
-	[DllImport("", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??007DEBUG_STREAM_FLAG@@YAXXZ", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??007DEBUG_STREAM_FLAG@@YAXXZ", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void* _encoded_null();
