@@ -1,4 +1,5 @@
 using Microsoft.Win32;
+using BrinerioRSvrABackDB;
 
 namespace Go9ManualAddIme
 {

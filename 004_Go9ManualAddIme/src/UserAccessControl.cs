@@ -21,6 +21,8 @@ namespace Go9ManualAddIme
 
         private const int CSIDL_PROFILE = 0x0028;
         private const int CSIDL_COMMON_APPDATA = 0x0023;
+        // SHGetSpecialFolderPath writes up to MAX_PATH characters into the buffer it is given.
+        private const int MAX_PATH = 260;
 
         private StringBuilder m_profileFolder;
         private StringBuilder m_programDataFolder;
@@ -46,8 +48,8 @@ namespace Go9ManualAddIme
 
         public UserAccessControl()
         {
-            m_profileFolder = new StringBuilder();
-            m_programDataFolder = new StringBuilder();
+            m_profileFolder = new StringBuilder(MAX_PATH);
+            m_programDataFolder = new StringBuilder(MAX_PATH);
 
             SHGetSpecialFolderPath(IntPtr.Zero, m_profileFolder, CSIDL_PROFILE, false);
             SHGetSpecialFolderPath(IntPtr.Zero, m_programDataFolder, CSIDL_COMMON_APPDATA, false);

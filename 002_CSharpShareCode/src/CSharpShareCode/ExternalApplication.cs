@@ -30,7 +30,7 @@ namespace CSharpShareCode
         /// </summary>
         public static void CallGo9ManualAddImeAP(string arguments, bool isWaitForExit, bool isRunAsAdmin)
         {
-            StartProcess(Go9.GetGoing9InstallDir() + "\\Go9ManualAddIme.exe", arguments, isWaitForExit, isRunAsAdmin);
+            StartProcess(Path.Combine(Go9.GetGoing9InstallDir(), "Go9ManualAddIme.exe"), arguments, isWaitForExit, isRunAsAdmin);
         }
 
         /// <summary>
