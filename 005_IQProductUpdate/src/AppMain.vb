@@ -113,7 +113,12 @@ Module AppMain
         If (AutoRun) Then
             Application.Run(Form_Main)
         Else
-            Application.Run(Form_Down)
+            ' Under Mono a form closed in its Load event (the tray's once-a-day check) is already
+            ' disposed when Application.Run goes on to show it.
+            Try
+                Application.Run(Form_Down)
+            Catch ex As ObjectDisposedException
+            End Try
         End If
 
         ' If no new executable was placed at the path, the old one is moved back so the updater

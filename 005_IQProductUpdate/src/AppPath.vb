@@ -6,10 +6,10 @@ Module AppPath
         Dim sTmp As String = ""
 
         ' The API writes into the passed string, so it is filled with 255 spaces to give room for
-        ' up to 255 characters.
+        ' up to 255 characters; Result is the length of the folder it wrote.
         sTmp = StrDup(255, " ")
         Result = GetWindowsDirectory(sTmp, 255)
-        GetWinDir = sTmp
+        GetWinDir = Left(sTmp, Result)
     End Function
 
     Public Function GetSysDir() As String
@@ -18,6 +18,6 @@ Module AppPath
 
         sTmp = StrDup(255, " ")
         Result = GetSystemDirectory(sTmp, 255)
-        GetSysDir = sTmp
+        GetSysDir = Left(sTmp, Result)
     End Function
 End Module

@@ -23,7 +23,8 @@ Public Class CWfxMemMap
     Private Declare Function OpenFileMapping Lib "kernel32" Alias "OpenFileMappingA" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, ByVal lpName As String) As Integer
     Private Declare Function MapViewOfFile Lib "kernel32" (ByVal hFileMappingObject As Integer, ByVal dwDesiredAccess As Integer, ByVal dwFileOffsetHigh As Integer, ByVal dwFileOffsetLow As Integer, ByVal dwNumberOfBytesToMap As Integer) As Integer
     Private Declare Function MapViewOfFileEx Lib "kernel32" (ByVal hFileMappingObject As Integer, ByVal dwDesiredAccess As Integer, ByVal dwFileOffsetHigh As Integer, ByVal dwFileOffsetLow As Integer, ByVal dwNumberOfBytesToMap As Integer, ByRef lpBaseAddress As Object) As Integer
-    Private Declare Function UnmapViewOfFile Lib "kernel32" (ByRef lpBaseAddress As Object) As Integer
+    ' The Object goes as a VARIANT, .NET's default for it, which Mono marshals only when it is named.
+    Private Declare Function UnmapViewOfFile Lib "kernel32" (<MarshalAs(UnmanagedType.Struct)> ByRef lpBaseAddress As Object) As Integer
     '
     '-safety Memory Copy
     '

@@ -618,14 +618,14 @@ Public Class Form_Down
     Private Sub Cmd_ForVal2(ByRef CmdX As CUpdateCmd, ByRef DstFName As String)
         Select Case UCase(CmdX.ActionVal2)
             Case "_RUNNOW"
-                If m_CmdFileX.CmdSucc(m_CmdFileX.Count() - 1) Then
+                If m_CmdFileX.CmdSucc(1) Then
                     CWfxShell.ExecAndWait(DstFName, "")
                 End If
         End Select
     End Sub
 
     Private Sub Cmd_ForVal3(ByRef CmdX As CUpdateCmd, ByRef DstFName As String)
-        Select Case UCase(CmdX.ActionVal2)
+        Select Case UCase(CmdX.ActionVal3)
             Case "_DELETE"
                 Try
                     My.Computer.FileSystem.DeleteFile(DstFName)
