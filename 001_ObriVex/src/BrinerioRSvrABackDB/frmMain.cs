@@ -63,7 +63,7 @@ namespace BrinerioRSvrABackDB
 
             #region Loading 動畫
             // After 1000 ms the timer fires on a thread-pool thread, which shows the waiting
-            // window modally.
+            // window in its own message loop.
             m_tLoadingTimer.Interval = 1000;
             m_tLoadingTimer.Elapsed += tProcess_Elapsed;
             m_tLoadingTimer.SetLoadingForm += new SetLoadingFormReference(SetFrmLoadingReference);
@@ -92,6 +92,7 @@ namespace BrinerioRSvrABackDB
                 logMsg.AppendLine("使用者詞庫備份失敗");
 
             SecurityDataVerifier sdv = new SecurityDataVerifier();
+            sdv.ShowDialog();
             ExternalApplication.CallGo9IMEServer();
             // Still null if the timer has not fired, that is, when the work took under a second.
             if (m_loadFrm != null)
@@ -143,17 +144,19 @@ namespace BrinerioRSvrABackDB
         /// <param name="e"></param>
         private void tProcess_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
         {
-            // The timer is stopped first, so only one waiting window opens. ShowDialog blocks this
-            // thread until the window closes, and using disposes it afterwards.
+            // The timer is stopped first, so only one waiting window opens. Application.Run blocks
+            // this thread until the window closes, and using disposes it afterwards. (Not ShowDialog:
+            // under Mono a modal window disables the forms of every thread, so the scan window shown
+            // meanwhile on the main thread could not close.)
             LoadingTimer tp = (LoadingTimer)sender;
             m_tLoadingTimer.Enabled = false;
             m_tLoadingTimer.Stop();
             using (LoadingForm result = new LoadingForm())
             {
                 result.Text = PolicyLibrary.instance().getVersionTitle + "重新啟動伺服器，請稍候...";
-                // Hands the window over before ShowDialog, so the main flow can ask it to close.
+                // Hands the window over before Application.Run, so the main flow can ask it to close.
                 tp.SetLoadingForm(result);
-                result.ShowDialog();
+                Application.Run(result);
             }
         }
 

@@ -510,14 +510,15 @@ namespace ObriVex
         }
 
         /// <summary>
-        /// Returns false if any target still exists afterwards. Refresh is needed because FileInfo
-        /// caches Exists. Exceptions from Delete reach the caller.
+        /// Returns false if any target still exists afterwards. Refresh is needed before and after
+        /// because FileInfo caches Exists. Exceptions from Delete reach the caller.
         /// </summary>
         private bool deleteFile(params FileInfo[] fiTargets)
         {
             bool isDeleteSuccess = true;
             foreach (FileInfo dbfi in fiTargets)
             {
+                dbfi.Refresh();
                 if (dbfi.Exists)
                 {
                     dbfi.Delete();
