@@ -17,4 +17,17 @@ dotnet build GoingTools.sln
 xunit=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
 # The tests run in a fresh HOME, where Mono keeps the user's registry and data folders.
 export HOME=$(mktemp -d) MONO_IOMAP=all
-xvfb-run -a mono "$xunit" bin/*.Tests.dll -noshadow
+# One runner process an assembly: Mono can crash loading several into one runner.
+passed=0 failed=0
+for tests in bin/*.Tests.dll; do
+  rc=0; out=$(xvfb-run -a mono "$xunit" "$tests" -noshadow 2>&1) || rc=$?
+  echo "$out"
+  summary=$(echo "$out" | grep -o 'Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*, Skipped: [0-9]*' | tail -1)
+  read -r total errors fails skipped <<< "$(echo "$summary" | tr -dc '0-9 ,' | tr ',' ' ')"
+  passed=$((passed + ${total:-0} - ${errors:-0} - ${fails:-0} - ${skipped:-0}))
+  failed=$((failed + ${errors:-0} + ${fails:-0}))
+  # A runner that failed with no failing test counted (a crash) counts as one failure.
+  [ "$rc" -ne 0 ] && [ $((${errors:-0} + ${fails:-0})) -eq 0 ] && failed=$((failed + 1))
+done
+echo "$passed passed, $failed failed"
+[ "$failed" -eq 0 ]
