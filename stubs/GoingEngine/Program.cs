@@ -62,7 +62,6 @@ internal static unsafe class Program
             Module1.SetRegistration(services, user, build, sn, disk, expired, modify);
         }
         Console.WriteLine("Registration: " + ui.UserName + ", " + ui.BuildDate + ", " + ui.ProductSN + ", " + ui.DiskSerialNumber + ", " + ui.ExpiredDate + ", " + ui.IsModifyDate);
-        ui.SuggestOutputFilterID = (G9OutputFilterId)5;
         Console.WriteLine("GetSuggestOutputFilterId: " + (int)Module1.GetSuggestOutputFilterId(services));
 
         Module1.InitCompWindow();

@@ -51,7 +51,7 @@ namespace BrinerioRSvrABackDB
 
         /// <summary>
         /// All work runs in Load before the form is shown, in this order: stop the server, back up,
-        /// restart, write the log, exit.
+        /// scan the databases (the scan window, shown modally), restart, write the log, exit.
         /// </summary>
         private void frmMain_Load(object sender, EventArgs e)
         {
