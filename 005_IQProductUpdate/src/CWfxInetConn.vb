@@ -6,7 +6,9 @@ Imports System.Net.NetworkInformation
 Public Class CWfxInetConn
     Public ReadOnly Property IsConnected() As Boolean
         Get
-            Return NetworkInterface.GetIsNetworkAvailable()
+            ' GetIsNetworkAvailable always answers True under Mono, so the interfaces are asked.
+            Return NetworkInterface.GetAllNetworkInterfaces().Any(Function(N) N.OperationalStatus = OperationalStatus.Up AndAlso
+                N.NetworkInterfaceType <> NetworkInterfaceType.Loopback AndAlso N.NetworkInterfaceType <> NetworkInterfaceType.Tunnel)
         End Get
     End Property
 End Class

@@ -15,6 +15,7 @@ Public Class IQ_ProductUpdateTests
     Private ReadOnly m_Procs As New List(Of Process)
     Private m_Listener As HttpListener
     Private m_Url As String
+    Private m_Ns As String
     Private WithEvents m_Data As CWfxItemData
 
     <Fact>
@@ -107,12 +108,31 @@ Public Class IQ_ProductUpdateTests
 
     ' ---- the jobs, through the program ----
 
-    Private Sub Install(Optional Version As String = Nothing)
+    Private Declare Function setns Lib "libc" (Fd As Integer, NsType As Integer) As Integer
+
+    ' Offline: the listener and the updater run in a network namespace that holds only loopback.
+    Private Sub Install(Optional Version As String = Nothing, Optional Offline As Boolean = False)
         Dim Port = New Random().Next(20000, 60000)
         m_Url = "http://127.0.0.1:" & Port
+        If Offline Then
+            m_Ns = "iqtest" & Port
+            Process.Start("ip", "netns add " & m_Ns).WaitForExit()
+            Process.Start("ip", "netns exec " & m_Ns & " ip link set lo up").WaitForExit()
+        End If
         m_Listener = New HttpListener()
         m_Listener.Prefixes.Add(m_Url & "/")
-        m_Listener.Start()
+        ' A thread joins a network namespace on its own (CLONE_NEWNET), and the listener's socket is
+        ' made where Start is called.
+        Dim Opener As New Thread(Sub()
+                                     If m_Ns IsNot Nothing Then
+                                         Using F = File.OpenRead("/var/run/netns/" & m_Ns)
+                                             setns(F.SafeFileHandle.DangerousGetHandle().ToInt32(), &H40000000)
+                                         End Using
+                                     End If
+                                     m_Listener.Start()
+                                 End Sub)
+        Opener.Start()
+        Opener.Join()
         Dim T As New Thread(AddressOf Serve) With {.IsBackground = True}
         T.Start()
         Directory.CreateDirectory(m_Dir & "/home")
@@ -152,7 +172,8 @@ Public Class IQ_ProductUpdateTests
     End Sub
 
     Private Function Start(Args As String, Optional Mono As String = "mono") As Process
-        Dim Psi As New ProcessStartInfo(Mono, """" & m_Dir & "/IQ_ProductUpdate.exe"" " & Args) With {.UseShellExecute = False}
+        Dim Cmd = """" & m_Dir & "/IQ_ProductUpdate.exe"" " & Args
+        Dim Psi As New ProcessStartInfo(If(m_Ns Is Nothing, Mono, "ip"), If(m_Ns Is Nothing, Cmd, "netns exec " & m_Ns & " " & Mono & " " & Cmd)) With {.UseShellExecute = False}
         Psi.EnvironmentVariables("HOME") = m_Dir & "/home"
         Psi.EnvironmentVariables("MONO_REGISTRY_PATH") = m_Dir & "/registry"
         Psi.EnvironmentVariables("MONO_IOMAP") = "all"
@@ -221,10 +242,13 @@ Public Class IQ_ProductUpdateTests
 
     <Fact>
     Public Sub WithoutAProductOrAListTheUpdaterEndsQuietlyInTheTray()
-        Install()
+        Install(Offline:=True)
         Assert.True(Start("/t").WaitForExit(30000))
         Assert.Empty(m_Hits)
         Seed("1.0.32.0")
+        ' No connection but loopback: the check stops the tray copy, and /nac skips the check.
+        Assert.True(Start("/t /skipdatetime").WaitForExit(30000))
+        Assert.Empty(m_Hits)
         Assert.True(Start("/t /nac /skipdatetime").WaitForExit(30000))
         Assert.True(Hit("1032-0.txt")())
         Assert.Equal("", Log())
@@ -236,7 +260,9 @@ Public Class IQ_ProductUpdateTests
         ListOf("5264-3.txt", "B1:BUILD(3);")
         File.WriteAllText(m_Dir & "/IQ_ProductUpdate.Log", "B1" & vbCrLf)
         Assert.True(Start("/t").WaitForExit(30000))
-        Assert.True(Start("/t").WaitForExit(30000))
+        Dim Again = Start("/t")
+        Assert.True(Again.WaitForExit(30000))
+        Assert.Equal(0, Again.ExitCode)
         Assert.Equal(1, m_Hits.Count)
         Assert.True(Start("/skipdatetime").WaitForExit(30000))
         Assert.Equal(2, m_Hits.Count)
@@ -286,6 +312,7 @@ Public Class IQ_ProductUpdateTests
             P.WaitForExit()
         Next
         If m_Listener IsNot Nothing Then m_Listener.Close()
+        If m_Ns IsNot Nothing Then Process.Start("ip", "netns del " & m_Ns).WaitForExit()
         If Directory.Exists(m_Dir) Then Directory.Delete(m_Dir, True)
     End Sub
 End Class
