@@ -40,9 +40,9 @@ namespace GacUtil
 			if(command == Command.Unknown)
 			{
 				ShowHelp();
-				// Bad arguments and missing files still exit with 0, so callers cannot tell them
-				// from success.
-				return 0;
+				// Bad arguments and missing files exit with 1, so callers can tell them from
+				// success.
+				return 1;
 			}
 
 			// Only reached with exactly two arguments and an existing file, so args[1] is safe to

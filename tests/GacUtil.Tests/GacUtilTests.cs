@@ -47,9 +47,9 @@ public class GacUtilTests : IDisposable
     public void BadArgumentsOrAMissingFileShowTheHelp()
     {
         string output;
-        Assert.Equal(0, Run("/x \"" + assembly + "\"", out output));
+        Assert.Equal(1, Run("/x \"" + assembly + "\"", out output));
         Assert.StartsWith("Usage: gacutil.exe", output);
-        Assert.Equal(0, Run("/i missing.dll", out output));
+        Assert.Equal(1, Run("/i missing.dll", out output));
         Assert.Contains("File Not Found : missing.dll", output);
         Assert.Contains("Usage: gacutil.exe", output);
     }
