@@ -108,16 +108,15 @@ namespace Go9ManualAddIme
                 case CommandArgv.DeployRunOnce_ReorderOnly:
                     {
                         string AppDir = Go9.GetGoing9InstallDir();
-                        // The run-once value is the unquoted install path plus a switch. A space
-                        // in the install directory therefore splits the command that runs at
-                        // logon.
-                        DeployRunOnceAPP_ForAllUser_DefaultUser(cmd, AppDir + "\\Go9ManualAddIme.exe /ReorderOnly");
+                        // The run-once value is the quoted install path plus a switch, so a space
+                        // in the install directory does not split the command that runs at logon.
+                        DeployRunOnceAPP_ForAllUser_DefaultUser(cmd, "\"" + AppDir + "\\Go9ManualAddIme.exe\" /ReorderOnly");
                     }
                     break;
                 case CommandArgv.DeployRunOnce_Profiles:
                     {
                         string AppDir = Go9.GetGoing9InstallDir();
-                        DeployRunOnceAPP_ForAllUser_DefaultUser(cmd, AppDir + "\\Go9ManualAddIme.exe /DeployProfiles");
+                        DeployRunOnceAPP_ForAllUser_DefaultUser(cmd, "\"" + AppDir + "\\Go9ManualAddIme.exe\" /DeployProfiles");
                     }
                     break;
                 case CommandArgv.UnDeployRunOnce_ReorderOnly:
@@ -314,11 +313,10 @@ namespace Go9ManualAddIme
                     try
                     {
                         int ValueCount = PreloadKey.ValueCount;
-                        // The new value is named count+1, on the assumption that values are
-                        // numbered "1".."n" with no gaps. With values 1, 2 and 3 present it writes
-                        // "4". If the numbering has a gap, this name can overwrite an existing
-                        // entry.
-                        PreloadKey.SetValue(System.Convert.ToString(++ValueCount), ImeStringLayout);
+                        // The new value takes the first free number after count. With values 1, 2
+                        // and 3 present it writes "4"; a gap in the numbering overwrites nothing.
+                        while (PreloadKey.GetValue(System.Convert.ToString(++ValueCount)) != null) { }
+                        PreloadKey.SetValue(System.Convert.ToString(ValueCount), ImeStringLayout);
 
                     }
                     catch (System.Exception ex)
@@ -424,10 +422,10 @@ namespace Go9ManualAddIme
                 return;
             }
 
+            RegistryKey userRunOnceKey = null;
             try
             {
                 //開啟新的user or all user Hive,寫入登錄檔
-                RegistryKey userRunOnceKey;
                 using (userRunOnceKey = Registry.Users.OpenSubKey("Going9Hive" + "\\Software\\Microsoft\\Windows\\CurrentVersion\\"))
                 using (RegistryKey runOnceKey = Registry.Users.OpenSubKey("Going9Hive" + "\\Software\\Microsoft\\Windows\\CurrentVersion\\"))
                 {
@@ -483,6 +481,8 @@ namespace Go9ManualAddIme
             }
             finally
             {
+                // The writable RunOnce key is closed even when a write throws, so the hive unloads.
+                if (userRunOnceKey != null) userRunOnceKey.Close();
                 //卸掉新載入的user or all user Hive
                 Args = " UNLOAD " + "HKU\\Going9Hive";
                 ExternalApplication.CallOS_RegAp(Args);

@@ -151,11 +151,10 @@ namespace Go9ManualAddIme
             }
                         
             // Order matters. First the inherited ACLs are reset recursively, then Users get
-            // inheritable full control, then the integrity level is lowered. The path is passed
-            // unquoted.
-            ExternalApplication.CallOS_iCaclsAp(Go9.GetAppDataGoing32Dir() + m_iCaclsArgvReset);
-            ExternalApplication.CallOS_iCaclsAp(Go9.GetAppDataGoing32Dir() + m_iCaclsArgvOICI_F);
-            ExternalApplication.CallOS_iCaclsAp(Go9.GetAppDataGoing32Dir() + m_setintegritylevel);
+            // inheritable full control, then the integrity level is lowered. The path is quoted.
+            ExternalApplication.CallOS_iCaclsAp("\"" + Go9.GetAppDataGoing32Dir() + "\"" + m_iCaclsArgvReset);
+            ExternalApplication.CallOS_iCaclsAp("\"" + Go9.GetAppDataGoing32Dir() + "\"" + m_iCaclsArgvOICI_F);
+            ExternalApplication.CallOS_iCaclsAp("\"" + Go9.GetAppDataGoing32Dir() + "\"" + m_setintegritylevel);
             
         }
         /// <summary>
@@ -239,7 +238,11 @@ namespace Go9ManualAddIme
                     }
 
                     string driveLetter = dr.Name.Replace(":\\", "");
-                    MoveBackVirtualizedFile(m_virtualStoreFolder3.Replace(m_replaceTag, driveLetter), false);
+                    // A drive without a virtualized folder has nothing to restore and is skipped.
+                    if (Directory.Exists(m_virtualStoreFolder3.Replace(m_replaceTag, driveLetter)))
+                    {
+                        MoveBackVirtualizedFile(m_virtualStoreFolder3.Replace(m_replaceTag, driveLetter), false);
+                    }
                 }
 
                 MoveBackVirtualizedFile(m_virtualStoreFolder2, true);

@@ -254,7 +254,7 @@ public class Go9ManualAddImeTests
         using (var w = new Go9World())
         {
             string alice = w.Profile("alice", "S-1-5-21-1-1001", (Go9World.RunOnce, OtherRunOnce));
-            string app = w.Install + "\\Go9ManualAddIme.exe";
+            string app = "\"" + w.Install + "\\Go9ManualAddIme.exe\"";
             Assert.Equal(0, w.Run("/DeployRunOnce_ReorderOnly"));
             Assert.Equal(0, w.Run("/DeployRunOnce_Profiles"));
             Assert.Equal(app + " /ReorderOnly", w.HiveValues(alice)["Going9DeployReorderOnly"]);
