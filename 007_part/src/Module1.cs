@@ -90,7 +90,7 @@ internal partial class Module1
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern char* GetWStringChars(i* p0);
 
-	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "_local_unwind", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "??3@YAXPEAX@Z", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public unsafe static extern void delete(void* p0);
@@ -259,7 +259,7 @@ internal partial class Module1
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern void RegisterModuleUninitializer(EventHandler p0);
 
-	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "_CRT_INIT", ExactSpelling = true, SetLastError = true)]
+	[DllImport("GoingUIWrapper.dll", PreserveSig = true, CallingConvention = CallingConvention.Cdecl, EntryPoint = "_cexit", ExactSpelling = true, SetLastError = true)]
 	[SuppressUnmanagedCodeSecurity]
 	[MethodImpl(MethodImplOptions.PreserveSig | MethodImplOptions.Unmanaged)]
 	public static extern void _cexit();
@@ -385,7 +385,7 @@ internal partial class Module1
 
 	internal unsafe static void OnReplaceReturnToF9Changed(GoingUIServices* t, [MarshalAs(UnmanagedType.U1)] bool isReplaceReturnToF9)
 	{
-		UiLayer.Instance.FireTTSOnOffChangedEvent(isReplaceReturnToF9);
+		UiLayer.Instance.FireReplaceReturnToF9ChangedEvent(isReplaceReturnToF9);
 	}
 
 	internal unsafe static void OnTtsOnOffChanged(GoingUIServices* t, [MarshalAs(UnmanagedType.U1)] bool isTTSOn)

@@ -27,6 +27,7 @@ internal static unsafe class Program
         ui.WordComplete += (text, pcode) => Console.WriteLine("WordComplete: " + text + " / " + pcode);
         ui.OutputFilterChanged += v => Console.WriteLine("OutputFilterChanged: " + (int)v);
         ui.TTSOnOffChanged += v => Console.WriteLine("TTSOnOffChanged: " + v);
+        ui.ReplaceReturnToF9Changed += v => Console.WriteLine("ReplaceReturnToF9Changed: " + v);
         ui.UIManager.Activated += () => Console.WriteLine("UIManager.Activated");
 
         GoingUIServices* services = null;

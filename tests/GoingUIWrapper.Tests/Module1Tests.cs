@@ -165,6 +165,7 @@ public unsafe class Module1Tests
         ui.WordComplete += (text, pcode) => got.Add("Word " + text + " " + pcode);
         ui.OutputFilterChanged += v => got.Add("Filter " + (int)v);
         ui.TTSOnOffChanged += v => got.Add("TTS " + v);
+        ui.ReplaceReturnToF9Changed += v => got.Add("F9 " + v);
         ui.UIManager.Activated += () => got.Add("Activated");
 
         Module1.OnZhEnStateChanged(Services, true);
@@ -184,7 +185,7 @@ public unsafe class Module1Tests
         Module1.OnTTSOnOffChanged(Services, true);
         Module1.OnReplaceReturnToF9Changed(Services, false);
         Module1.ActivateUIManager(Services);
-        Assert.Equal(new[] { "ZhEn True", "EngFuHa True", "Module 7", "Reloaded 0,1", "Initialized", "Word input inp", "Filter 3", "TTS True", "TTS False", "Activated" }, got);
+        Assert.Equal(new[] { "ZhEn True", "EngFuHa True", "Module 7", "Reloaded 0,1", "Initialized", "Word input inp", "Filter 3", "TTS True", "F9 False", "Activated" }, got);
 
         Module1.SetImeWnd(Services, (HWND__*)0x1234);
         Assert.Equal((IntPtr)0x1234, ui.ImeWnd);

@@ -22,6 +22,7 @@ namespace GOForms
         public event Action<string, string> WordComplete;
         public event Action<G9OutputFilterId> OutputFilterChanged;
         public event Action<bool> TTSOnOffChanged;
+        public event Action<bool> ReplaceReturnToF9Changed;
 
         public readonly UIManager UIManager = new UIManager();
 
@@ -58,6 +59,8 @@ namespace GOForms
         public void FireOutputFilterChangedEvent(G9OutputFilterId activeOutputFilterId) => OutputFilterChanged?.Invoke(activeOutputFilterId);
 
         public void FireTTSOnOffChangedEvent(bool isTTSOn) => TTSOnOffChanged?.Invoke(isTTSOn);
+
+        public void FireReplaceReturnToF9ChangedEvent(bool isReplaceReturnToF9) => ReplaceReturnToF9Changed?.Invoke(isReplaceReturnToF9);
 
         public void SetRegistration(string userName, string buildDate, string productSN, string diskSerialNumber, string expiredDate, string isModifyDate)
         {
