@@ -59,18 +59,17 @@ public class IconProviderTests
     [InlineData("0,11")]
     [InlineData("2,-1")]
     [InlineData("0, 99,1")]
+    [InlineData("0,10")]
     public void AnyBadEntryGivesTheDefaultOrder(string order)
     {
         Assert.Equal(Enumerable.Range(0, 10).Select(i => (SI)i), IconProvider.GetStatusItemList(order));
     }
 
     [Fact]
-    public void EmptyEntriesAreSkippedAndTheBoundIsTheNameCount()
+    public void EmptyEntriesAreSkipped()
     {
         Assert.Equal(new List<SI> { SI.ZhEn, SI.EngFuHa, SI.Logo }, IconProvider.GetStatusItemList("1,,2, 0,"));
         Assert.Empty(IconProvider.GetStatusItemList(",,"));
-        // 11 names (Undefined included), so 10 passes the check as an undefined item.
-        Assert.Equal(new List<SI> { SI.Logo, (SI)10 }, IconProvider.GetStatusItemList("0,10"));
     }
 
     [Fact]
@@ -91,13 +90,13 @@ public class IconProviderTests
         {
             Bitmap bar = IconProvider.GetIMEStatusBarImage(IconProvider.GetStatusItemList("9,8,0,3"), skin);
             Assert.Equal(new Size(378, 40), bar.Size);
-            // x = 3 + slot * 27 + 1; slot 0 stays empty.
-            Assert.Equal(0, bar.GetPixel(10, 15).A);
-            Assert.Equal(Color.Red.ToArgb(), bar.GetPixel(35, 15).ToArgb());
-            Assert.Equal(Color.Yellow.ToArgb(), bar.GetPixel(62, 15).ToArgb());
-            Assert.Equal(Color.Orange.ToArgb(), bar.GetPixel(89, 15).ToArgb());
-            Assert.Equal(Color.Black.ToArgb(), bar.GetPixel(132, 15).ToArgb());
-            Assert.Equal(0, bar.GetPixel(134, 15).A);
+            // x = 3 + slot * 27 + 1, from slot 0.
+            Assert.Equal(0, bar.GetPixel(2, 15).A);
+            Assert.Equal(Color.Red.ToArgb(), bar.GetPixel(10, 15).ToArgb());
+            Assert.Equal(Color.Yellow.ToArgb(), bar.GetPixel(35, 15).ToArgb());
+            Assert.Equal(Color.Orange.ToArgb(), bar.GetPixel(62, 15).ToArgb());
+            Assert.Equal(Color.Black.ToArgb(), bar.GetPixel(105, 15).ToArgb());
+            Assert.Equal(0, bar.GetPixel(107, 15).A);
             Assert.Equal(0, bar.GetPixel(35, 31).A);
         }
         finally { RemoveSkin(skin); }
@@ -113,10 +112,10 @@ public class IconProviderTests
             {
                 Bitmap bar = IconProvider.GetIMEStatusBarImage(IconProvider.GetStatusItemList("0,1,8"), s);
                 Assert.Equal(new Size(378, 40), bar.Size);
-                Assert.Equal(0, bar.GetPixel(35, 15).A);
+                Assert.Equal(0, bar.GetPixel(10, 15).A);
             }
             // Without the unused ZhEn it draws.
-            Assert.Equal(Color.Red.ToArgb(), IconProvider.GetIMEStatusBarImage(IconProvider.GetStatusItemList("0,8"), skin).GetPixel(35, 15).ToArgb());
+            Assert.Equal(Color.Red.ToArgb(), IconProvider.GetIMEStatusBarImage(IconProvider.GetStatusItemList("0,8"), skin).GetPixel(10, 15).ToArgb());
         }
         finally { RemoveSkin(skin); }
     }

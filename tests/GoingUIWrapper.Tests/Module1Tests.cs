@@ -140,7 +140,7 @@ public unsafe class Module1Tests
             Assert.True(Module1.IsStatusWindowVisible());
             Assert.Equal(new Point(50, 60), status.Location);
             Assert.True(status.ImeClient.ServerServices == (IGoingServerServices*)&services);
-            Assert.Equal(Color.Red.ToArgb(), ((Bitmap)status.BackgroundImage).GetPixel(3 + 28 + 13, 3 + 13).ToArgb());
+            Assert.Equal(Color.Red.ToArgb(), ((Bitmap)status.BackgroundImage).GetPixel(3 + 1 + 13, 3 + 13).ToArgb());
             Module1.HideStatusWindow();
             Assert.False(Module1.IsStatusWindowVisible());
         }

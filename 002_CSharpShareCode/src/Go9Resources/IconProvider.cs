@@ -272,10 +272,10 @@ namespace  Go9Resources
             {
                 try
                 {
-                    // The upper bound follows the number of StatusItem names, so adding a member
-                    // raises it. Duplicates are not rejected.
+                    // The upper bound follows the number of StatusItem names less Undefined, so
+                    // adding a member raises it. Duplicates are not rejected.
                     if (!int.TryParse(item, out itemInt)
-                        || itemInt > Enum.GetNames(typeof(StatusItem)).Length - 1
+                        || itemInt > Enum.GetNames(typeof(StatusItem)).Length - 2
                         || itemInt < 0)
                     {
                         hasError = true;
@@ -348,8 +348,8 @@ namespace  Go9Resources
             }
 
             // Every icon is drawn into tempBitmap and copied to the result only at the end. If any
-            // skin file is missing, Image.FromFile throws, and the caller gets the whole 378x40
-            // image blank.
+            // skin file is missing, Image.FromFile throws, the error is logged, and the caller
+            // gets the whole 378x40 image blank.
             try
             {
                 string skinName = stringSkinStyle;
@@ -383,10 +383,8 @@ namespace  Go9Resources
                     }
                     else
                     {
-                        count++;
-                        // count is incremented before use, so the first icon lands at x=28 and
-                        // slot x=1 stays empty. The third icon lands at 3*27+1=82.
-                        target = new Rectangle(count * 27 + 1, 0, 27, 27);
+                        // The first icon lands at x=1, the third at 2*27+1=55.
+                        target = new Rectangle(count++ * 27 + 1, 0, 27, 27);
                         switch (item)
                         {
                             case StatusItem.Logo:
@@ -405,20 +403,21 @@ namespace  Go9Resources
                         if(sourceImage != null)
                         {
                             g.DrawImage(sourceImage, target, sourceIcon, GraphicsUnit.Pixel);
+                            sourceImage.Dispose();
+                            sourceImage = null;
                         }
                     }
                 }
 
-                count++;
-                target = new Rectangle(count * 27 + 1, 0, 27, 27);
+                target = new Rectangle(count++ * 27 + 1, 0, 27, 27);
                 skinPath = Path.Combine(go9InstallPath, @"Skin\" + skinName + @"\" + GetStatusBarIconFileName(StatusItem.Preference));
                 sourceImage = Image.FromFile(skinPath);
 
                 g.DrawImage(sourceImage, target, sourceIcon, GraphicsUnit.Pixel);
+                sourceImage.Dispose();
 
                 if(isEnd)
                 {
-                    count++;
                     // The destination is 21 pixels wide but the source is 27, so the end button is
                     // squeezed horizontally to 21 pixels.
                     target = new Rectangle(count * 27 + 1, 0, 21, 27);
@@ -426,15 +425,20 @@ namespace  Go9Resources
                     sourceImage = Image.FromFile(skinPath);
 
                     g.DrawImage(sourceImage, target, sourceIcon, GraphicsUnit.Pixel);
+                    sourceImage.Dispose();
                                                                     
                 }
 
+                g.Dispose();
                 g = Graphics.FromImage(statusBitMap);
                 // Places the strip at a 3-pixel offset inside the 378x40 result.
                 g.DrawImage(tempBitmap, 3, 3);
+                g.Dispose();
+                tempBitmap.Dispose();
             }
-            catch
+            catch (Exception err)
             {
+                CSharpShareCode.FileLogController.WriteToErrLog("GetIMEStatusBarImage", err);
             }
 
             return statusBitMap;
