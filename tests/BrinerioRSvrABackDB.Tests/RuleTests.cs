@@ -62,4 +62,16 @@ public class RuleTests
         Assert.True(DirectoryCopy.CopyDirectory(Path.Combine(root, "none"), Path.Combine(root, "none2"), false));
         Assert.False(Directory.Exists(Path.Combine(root, "none2")));
     }
+
+    [Fact]
+    public void ImportLogGoesBesideTheSourceFileAndLeavesItAlone()
+    {
+        string dir = Path.Combine(Path.GetTempPath(), "test_import_" + Guid.NewGuid().ToString("N"));
+        Directory.CreateDirectory(dir);
+        string source = Path.Combine(dir, "words.csv");
+        File.WriteAllText(source, "ㄋㄧˇ-ㄏㄠˇ,你好");
+        new Utility().WriteToUserImportErrLog("匯入", source, 1, 0, 1, "2");
+        Assert.Equal("ㄋㄧˇ-ㄏㄠˇ,你好", File.ReadAllText(source));
+        Assert.Contains("此次匯入1筆成功", File.ReadAllText(Path.Combine(dir, "words_ImportLog.txt")));
+    }
 }

@@ -116,9 +116,9 @@ namespace ObriVex.Library
         {
             try
             {
-                // The log is written next to the source, with ".txt" replaced by "_ImportLog.txt".
+                // The log is written next to the source, with its extension replaced by "_ImportLog.txt".
                 // Passing false overwrites an earlier log of that name.
-                using (StreamWriter _fileStreamWriter = new StreamWriter(importSource.Replace(".txt", "_ImportLog.txt"), false, System.Text.Encoding.UTF8))
+                using (StreamWriter _fileStreamWriter = new StreamWriter(Path.ChangeExtension(importSource, null) + "_ImportLog.txt", false, System.Text.Encoding.UTF8))
                 {
                     _fileStreamWriter.WriteLine("執行動作:\t" + actionName);
                     _fileStreamWriter.WriteLine("檔案來源:\t" + importSource);
@@ -133,7 +133,7 @@ namespace ObriVex.Library
             {
                 FileLogController.WriteToErrLog("UserDicEditor.WriteToUserImportErrLog", e);
                 // A write failure is logged and shown to the user, not thrown.
-                MessageBox.Show(actionName + "錯誤記錄檔無法成功寫入到: " + importSource.Replace(".txt", "_ImportLog.txt") + "\n請稍候再試一次，謝謝。", "錯誤", MessageBoxButtons.OK, MessageBoxIcon.Warning);
+                MessageBox.Show(actionName + "錯誤記錄檔無法成功寫入到: " + Path.ChangeExtension(importSource, null) + "_ImportLog.txt" + "\n請稍候再試一次，謝謝。", "錯誤", MessageBoxButtons.OK, MessageBoxIcon.Warning);
             }
         }
     }
