@@ -34,7 +34,7 @@ public class JobTests
     }
 
     /// <summary>Starts the server from the install folder, runs the program, returns the restarted server.</summary>
-    static Process RunWithServer(string install, string home)
+    static Process RunWithServer(string install, string home, bool answerDialogs = false)
     {
         using (Process server = Process.Start(Path.Combine(install, "goimeserver.exe")))
         {
@@ -42,7 +42,12 @@ public class JobTests
             psi.EnvironmentVariables["HOME"] = home;
             psi.EnvironmentVariables["MONO_IOMAP"] = "all";
             using (Process p = Process.Start(psi))
+            {
+                // A message box is answered with Return (the tests run under Xvfb).
+                for (int i = 0; answerDialogs && i < 30 && !p.WaitForExit(2000); i++)
+                    Process.Start("xdotool", "key Return").WaitForExit();
                 Assert.True(p.WaitForExit(60000));
+            }
             Assert.True(server.WaitForExit(5000));
         }
         return new Go9ProcessController().getGoingServerRunningList()
@@ -132,6 +137,30 @@ public class JobTests
         Assert.Contains("BrinerioKeyProblem", sdvLog);
         Assert.Contains("Keystrokes : ni-hao", sdvLog);
         Assert.Contains("成功執行完成", sdvLog);
+        Directory.Delete(install, true);
+        Directory.Delete(home, true);
+    }
+
+    [Theory]
+    [InlineData(", isTemporary INTEGER NOT NULL DEFAULT 0", "CREATE TRIGGER keep BEFORE DELETE ON Profile BEGIN SELECT RAISE(ABORT, 'kept'); END;")] // the delete fails
+    [InlineData("", "")] // a table without isTemporary: the scan's query throws
+    public void ScanThatLeavesABadEntryFailsAndIsNotRecorded(string isTemporary, string trigger)
+    {
+        string install = Install(), home = TempDir("home");
+        string data = Path.Combine(home, ".config", "Going32"), profile = Path.Combine(data, "Profile.db");
+        Directory.CreateDirectory(data);
+        Query(profile, "CREATE TABLE Profile (keystrokes TEXT NOT NULL, pattern TEXT NOT NULL, BrinerioKey TEXT, timestamp INTEGER NOT NULL DEFAULT 0" + isTemporary + ");" +
+            "WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i+1 FROM n WHERE i<300) INSERT INTO Profile (keystrokes, pattern, BrinerioKey, timestamp) SELECT 'ㄋㄧˇ-ㄏㄠˇ', '你好'||i, 'ㄋㄏ', 100+i FROM n;" +
+            "INSERT INTO Profile (keystrokes, pattern, BrinerioKey, timestamp) VALUES('ㄋㄧˇ', '你', NULL, 4);" + trigger);
+
+        using (Process restarted = RunWithServer(install, home, true))
+            restarted.Kill();
+
+        Assert.DoesNotContain("value=\"2012.1101.18\"", File.ReadAllText(Path.Combine(install, "BrinerioRSvrABackDB.exe.config")));
+        Assert.Equal("301", Query(profile, "SELECT count(*) FROM Profile"));
+        string sdvLog = File.ReadAllText(Directory.GetFiles(data, "SDVerifierLog*").Single());
+        Assert.DoesNotContain("成功修復", sdvLog);
+        Assert.Contains("未完成或中斷執行", sdvLog);
         Directory.Delete(install, true);
         Directory.Delete(home, true);
     }

@@ -796,7 +796,7 @@ namespace ObriVex
                 profileCtrl.SetFolderPath(this.TargetFolderPath);
 
                 // All deletes share one transaction. An exception rolls back every deletion made
-                // so far in this pass.
+                // so far in this pass and fails the step.
                 System.Data.SQLite.SQLiteTransaction transactionHandle = (System.Data.SQLite.SQLiteTransaction)profileCtrl.BeginTransaction();
 
                 try
@@ -823,10 +823,9 @@ namespace ObriVex
                             iskeyProblem.Add(VerifierType.BrinerioKeyProblem);
                             isInvalid = true;
 
-                            // removeLength counts the entry only when Delete reports success and
-                            // the count is still nonzero afterwards. Every other outcome is logged
-                            // as fixed.
-                            if (profileCtrl.Delete(profile, true) &&
+                            // removeLength counts the entry when Delete fails or the count is still
+                            // nonzero afterwards. Only a successful delete is logged as fixed.
+                            if (!profileCtrl.Delete(profile, true) ||
                                 profileCtrl.GetCountByByBPMFNBrinerioNPattern(profile) != 0)
                             {
                                 removeLength += 1;
@@ -842,9 +841,9 @@ namespace ObriVex
                         {
                             isInvalid = true;
                             iskeyProblem.Add(VerifierType.DataVerifierProblem);
-                            // A Delete that returns false counts toward removeLength. After a
-                            // successful delete, an entry with IsLengthVerifierFail set skips the
-                            // report below.
+                            // A Delete that returns false counts toward removeLength and is not
+                            // logged as fixed. After a successful delete, an entry with
+                            // IsLengthVerifierFail set skips the report below.
                             if (!profileCtrl.Delete(profile, true))
                             {
                                 removeLength += 1;
@@ -853,7 +852,10 @@ namespace ObriVex
                             {
                                 continue;
                             }
-                            isFixSuccess = true;
+                            else
+                            {
+                                isFixSuccess = true;
+                            }
                         }
                         if (isInvalid)
                         {
@@ -905,6 +907,7 @@ namespace ObriVex
                             MessageBoxIcon.Hand);
                     this.FileLog("VerifierData", ex);
                     transactionHandle.Rollback();
+                    return false;
                 }
 
                 // Any entry counted as unrepaired makes this step return false, which keeps the
