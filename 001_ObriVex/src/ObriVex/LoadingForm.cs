@@ -642,8 +642,8 @@ namespace ObriVex
                     Path.GetDirectoryName(Application.ExecutablePath), 
                     arguments, 
                     ref strbLog);
-                fiTargetSQLDumpFile.Refresh();
-                if (!fiTargetSQLDumpFile.Exists)
+                fiTargetRepairDB.Refresh();
+                if (!fiTargetRepairDB.Exists)
                 {
                     throw new Exception("[修復]無法產生還原檔" + Environment.NewLine + 
                         database_integrity_check_Result.ErrorOutputResult);
