@@ -28,7 +28,7 @@ namespace BrinerioRSvrABackDB
             }
         }
         private LoadingTimer m_tLoadingTimer = new LoadingTimer();
-        private LoadingForm m_loadFrm;
+        private volatile LoadingForm m_loadFrm;
 
         public string TargetFolder
         {
@@ -59,7 +59,11 @@ namespace BrinerioRSvrABackDB
             StringBuilder logMsg = new StringBuilder();
             TargetFolder = CreateAppFolder();
             if (String.IsNullOrEmpty(TargetFolder))
+            {
                 logMsg.AppendLine("無法建立備份路徑，取消操作");
+                Application.Exit();
+                return;
+            }
 
             #region Loading 動畫
             // After 1000 ms the timer fires on a thread-pool thread, which shows the waiting
@@ -94,12 +98,13 @@ namespace BrinerioRSvrABackDB
             SecurityDataVerifier sdv = new SecurityDataVerifier();
             sdv.ShowDialog();
             ExternalApplication.CallGo9IMEServer();
-            // Still null if the timer has not fired, that is, when the work took under a second.
+            // Still null if the timer has not fired, that is, when the work took under a second;
+            // the timer is stopped so that it opens no window afterwards.
+            m_tLoadingTimer.Stop();
             if (m_loadFrm != null)
                 m_loadFrm.SetCloseFlag();
 
-            // The log goes into the backup folder. With an empty TargetFolder, Path.Combine yields
-            // a bare "log.txt" relative to the working directory.
+            // The log goes into the backup folder.
             WriteLog(TargetFolder, logMsg.ToString());
             Application.Exit();
         }
@@ -115,9 +120,9 @@ namespace BrinerioRSvrABackDB
         private string CreateAppFolder()
         {
             // Daily root: "byBrinerioRSvrABackDB(yyyyMMdd)" appended directly to the dictionary
-            // directory string. Each run gets a "yyyyMMdd_hhmmss" folder inside it.
+            // directory string. Each run gets a "yyyyMMdd_HHmmss" folder inside it.
             string targetId = Go9.GetAppDataGoing32Dir() + "byBrinerioRSvrABackDB" + DateTime.Now.ToString("(yyyyMMdd)");
-            string targetFolder = Path.Combine(targetId, DateTime.Now.ToString("yyyyMMdd_hhmmss"));
+            string targetFolder = Path.Combine(targetId, DateTime.Now.ToString("yyyyMMdd_HHmmss"));
 
             try
             {
