@@ -47,12 +47,14 @@ namespace ObriVex
                     return false;
                 // CloseMainWindow returns false when there is no main window or it does not
                 // respond, so such processes are killed at once. The rest get 5000 ms to exit
-                // before Kill.
+                // before Kill. Kill does not wait, so the exit is awaited before returning.
                 if (!targetPro.CloseMainWindow())
                     targetPro.Kill();
                 else
                     if (!targetPro.WaitForExit(5000))
                         targetPro.Kill();
+                targetPro.WaitForExit();
+                targetPro.Dispose();
             }
             catch (Exception ex)
             {
@@ -161,6 +163,7 @@ namespace ObriVex
                 }
                 catch
                 {
+                    proc.Dispose();
                     continue;
                 }
                 if (modName == name.ToLower())
@@ -185,6 +188,7 @@ namespace ObriVex
                     }
                 if (hasFind)
                     result.Add(new ProcessDetail(proc.Id.ToString(), proc.MainWindowTitle, modName));
+                proc.Dispose();
             }
             return result;
         }
