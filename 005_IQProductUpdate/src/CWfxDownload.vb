@@ -118,7 +118,7 @@ Public Class CWfxDownload
     Public Function DownloadAsyncTo(DstFName As String) As Boolean
         Dim Fs As FileStream = Nothing ' 檔案流
         Dim lReadTotal As Integer
-        Dim WResp As WebResponse
+        Dim WResp As WebResponse = Nothing
         Dim i As Integer
         Dim Rs As Stream
         Dim Rx() As Byte
@@ -130,10 +130,10 @@ Public Class CWfxDownload
             ' request still leaves that file truncated.
             Fs = New FileStream(DstFName, FileMode.Create, FileAccess.Write) ' 開始下載 檔案 寫入模式 若有同樣檔案會覆蓋
             m_WRemote = WebRequest.Create(m_URL) ' 遠端
+            m_WRemote.Timeout = 60000 ' 比預設好點0.1mins
             WResp = m_WRemote.GetResponse()
             ' ContentLength is -1 when the server gives no length.
             RaiseEvent DownloadSize(WResp.ContentLength) ' 檔案大小
-            m_WRemote.Timeout = 60000 ' 比預設好點0.1mins
             Rs = WResp.GetResponseStream()
             ReDim Rx(256)
             i = 0 ' 資料量變數
@@ -155,8 +155,8 @@ Public Class CWfxDownload
                 End If
                 ' 檢查是否 取消 下載
                 RaiseEvent DownloadCancel(UserBreak)
-                ' UserBreak is never reset. A break still falls through to the closes and
-                ' DownloadCompleted, returning True with only the bytes read so far.
+                ' UserBreak is never reset. A break still falls through to the closes, and is then
+                ' reported through DownloadFailed, returning False.
                 If UserBreak Then
                     ' 終止 回覆 到 Application
                     Exit Do
@@ -168,6 +168,7 @@ Public Class CWfxDownload
             Loop While i <> 0
             Rs.Close()
             Fs.Close()
+            If UserBreak Then Throw New OperationCanceledException()
             ' 正常結束
             RaiseEvent DownloadCompleted()
             DownloadAsyncTo = True
@@ -177,6 +178,7 @@ Public Class CWfxDownload
                 Fs.Close()
                 Fs = Nothing
             End If
+            If WResp IsNot Nothing Then WResp.Close()
             RaiseEvent DownloadFailed(ex)
             DownloadAsyncTo = False
         End Try

@@ -27,7 +27,7 @@ Public Class CWfxFile
     ''' </summary>
 	Public ReadOnly Property Count() As Integer
 		Get
-			If m_Buf.Length Then Return m_Buf.Length + 1 Else Return 0
+			If m_Buf.Length Then Return m_Buf.Length Else Return 0
 		End Get
 	End Property
 	''' <summary>
@@ -82,9 +82,9 @@ Public Class CWfxFile
             ' n reload
             If UBound(m_Buf) = -1 Then m_Buf = Split("", "") : Exit Sub
             ' / r reload
-            If UBound(m_Buf) = 0 Then m_Buf = Split(sTmp, "\r")
+            If UBound(m_Buf) = 0 Then m_Buf = Split(sTmp, Chr(13))
             ' / n reload
-            If UBound(m_Buf) = 0 Then m_Buf = Split(sTmp, "\n")
+            If UBound(m_Buf) = 0 Then m_Buf = Split(sTmp, Chr(10))
         Catch ex As System.Exception
             RaiseEvent OnError(ex)
         End Try

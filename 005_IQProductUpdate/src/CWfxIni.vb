@@ -71,9 +71,10 @@ Public Class CWfxIni
             Else
                 ' 一但有 ini 把他轉成Encoding.Unicode
                 If FileEncoding(m_INIFName) Is Encoding.ASCII Then
-                    ' A file detected as ASCII, including an empty one, is rewritten as UTF-16
-                    ' with the same text so later writes through the W functions stay UTF-16.
-                    Dim sTmp = Xstr.ReadAllText(m_INIFName)
+                    ' A file detected as ASCII, including an empty one, is read in the ANSI code
+                    ' page, as the profile functions read it, and rewritten as UTF-16 with the same
+                    ' text so later writes through the W functions stay UTF-16.
+                    Dim sTmp = Xstr.ReadAllText(m_INIFName, Encoding.Default)
                     sr = New StreamWriter(m_INIFName, False, Encoding.Unicode) : sr.Write(sTmp)
                     sr.Close()
                 End If

@@ -118,7 +118,7 @@ Public Class CWfxItemData
 	End Sub
     Public Sub AppendUI(ItemUI As CWfxItemUI)
 		m_Pool.AppendUI(ItemUI)
-		m_Pool.Lists(m_Pool.Count)(m_Pool.ElementN) = ""
+		If m_Pool.Lists(m_Pool.Count)(m_Pool.ElementN) Is Nothing Then m_Pool.Lists(m_Pool.Count)(m_Pool.ElementN) = ""
 	End Sub
 	''' <summary>
 	''' 資料 加入 資料

@@ -54,9 +54,10 @@ Public Class CWfxItemPool
     '사용할 Pool의 Location을 Index로부터 계산해 낸다.
     Public WriteOnly Property PoolLocaIndex() As Int64
         Set(ByVal value As Int64)
-            ' Only m_PoolL changes here; m_PlusN keeps its earlier value.
-            m_PoolL = (value / MAX_ELEMENT)
+            ' 500 stays in pool 1 and 501 opens pool 2, as in Lists; m_PlusN follows the pool.
+            m_PoolL = ((value - 1) \ MAX_ELEMENT)
             m_PoolL = m_PoolL + 1
+            m_PlusN = (m_PoolL - 1) * MAX_ELEMENT
         End Set
     End Property
     'Iterator Pool
@@ -82,6 +83,7 @@ Public Class CWfxItemPool
             ListsEx = m_PoolUI(m_PoolL).Item(Index - m_PlusN)
             Exit Property
 L0:
+            On Error GoTo -1
             On Error GoTo L1
             ' This is taken before m_PoolL advances, because the end of pool L is where pool L+1
             ' starts.
@@ -96,6 +98,7 @@ L0:
             Exit Property
 L1:
             ' This is reached only when pool 1 has no items, and the result is then Nothing.
+            On Error GoTo -1
             On Error Resume Next
             m_PoolL = 1
             m_PlusN = 0

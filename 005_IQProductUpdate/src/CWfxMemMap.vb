@@ -19,12 +19,11 @@ Public Class CWfxMemMap
     '
     '-Internal File Mapping Memory Operation
     '
-    Private Declare Function CreateFileMapping Lib "kernel32" Alias "CreateFileMappingA" (ByVal hFile As Integer, ByRef lpFileMappigAttributes As IntPtr, ByVal flProtect As Integer, ByVal dwMaximumSizeHigh As Integer, ByVal dwMaximumSizeLow As Integer, ByVal lpName As String) As Integer
+    Private Declare Function CreateFileMapping Lib "kernel32" Alias "CreateFileMappingA" (ByVal hFile As Integer, ByVal lpFileMappigAttributes As IntPtr, ByVal flProtect As Integer, ByVal dwMaximumSizeHigh As Integer, ByVal dwMaximumSizeLow As Integer, ByVal lpName As String) As Integer
     Private Declare Function OpenFileMapping Lib "kernel32" Alias "OpenFileMappingA" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, ByVal lpName As String) As Integer
     Private Declare Function MapViewOfFile Lib "kernel32" (ByVal hFileMappingObject As Integer, ByVal dwDesiredAccess As Integer, ByVal dwFileOffsetHigh As Integer, ByVal dwFileOffsetLow As Integer, ByVal dwNumberOfBytesToMap As Integer) As Integer
     Private Declare Function MapViewOfFileEx Lib "kernel32" (ByVal hFileMappingObject As Integer, ByVal dwDesiredAccess As Integer, ByVal dwFileOffsetHigh As Integer, ByVal dwFileOffsetLow As Integer, ByVal dwNumberOfBytesToMap As Integer, ByRef lpBaseAddress As Object) As Integer
-    ' The Object goes as a VARIANT, .NET's default for it, which Mono marshals only when it is named.
-    Private Declare Function UnmapViewOfFile Lib "kernel32" (<MarshalAs(UnmanagedType.Struct)> ByRef lpBaseAddress As Object) As Integer
+    Private Declare Function UnmapViewOfFile Lib "kernel32" (ByVal lpBaseAddress As Integer) As Integer
     '
     '-safety Memory Copy
     '
@@ -123,9 +122,10 @@ Public Class CWfxMemMap
     End Function
     Public Sub SetSz(ByVal SzData As String, ByVal DataLen As Integer)
         ' DataLen is checked only against the requested length. The bytes written are the encoded
-        ' text plus its terminator.
+        ' text, cut at DataLen bytes, plus its terminator.
         If (m_MapAddr <> 0) And (DataLen <= m_MapLen) Then
             Dim bytes As Byte() = System.Text.Encoding.Default.GetBytes(SzData & vbNullChar)
+            If bytes.Length > DataLen + 1 Then ReDim Preserve bytes(DataLen) : bytes(DataLen) = 0
             ' The prefix counts the terminator: "abc" stores 4, followed by four bytes from offset
             ' 4.
             Marshal.WriteInt32(m_MapAddr, bytes.Length)
@@ -141,11 +141,10 @@ Public Class CWfxMemMap
                 DataLen = Marshal.ReadInt32(m_MapAddr)
             End If
             If (DataLen > 0) Then
-                ' The array has DataLen + 1 elements, so "abc" comes back with two trailing null
-                ' characters.
+                ' The text ends at its first null character.
                 Dim bytes(DataLen) As Byte
                 Marshal.Copy(IntPtr.Add(m_MapAddr, 4), bytes, 0, DataLen)
-                Return System.Text.Encoding.Default.GetString(bytes)
+                Return Split(System.Text.Encoding.Default.GetString(bytes), vbNullChar)(0)
             End If
         End If
         Return ""

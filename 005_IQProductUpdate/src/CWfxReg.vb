@@ -2,11 +2,11 @@ Imports Microsoft.Win32
 
 Public Class CWfxReg
     ''' <summary>
-    ''' This falls back to CreateSubKey only when the base key comes back Nothing. A hive not listed
-    ''' below then yields Nothing.
+    ''' This opens the section for writing, and falls back to CreateSubKey when it is missing. A
+    ''' hive not listed below then yields Nothing.
     ''' </summary>
     Private Function OpenRoot(ByRef SzSec As String, Optional ByVal hKey As RegistryHive = RegistryHive.LocalMachine) As RegistryKey
-        Dim hORoot As RegistryKey = RegistryKey.OpenRemoteBaseKey(hKey, "")
+        Dim hORoot As RegistryKey = RegistryKey.OpenRemoteBaseKey(hKey, "").OpenSubKey(SzSec, True)
         If hORoot Is Nothing Then
             Select Case hKey
                 Case RegistryHive.CurrentConfig
@@ -66,8 +66,11 @@ Public Class CWfxReg
         If Not hObRoot Is Nothing Then
             ' The text must convert to a 32-bit integer. Otherwise SetValue throws, and nothing
             ' here catches it.
-            hObRoot.SetValue(SzItem, SzVal, RegistryValueKind.DWord)
-            hObRoot.Close()
+            Try
+                hObRoot.SetValue(SzItem, SzVal, RegistryValueKind.DWord)
+            Finally
+                hObRoot.Close()
+            End Try
         End If
     End Sub
     Public Sub DelKey(ByRef SzSec As String, Optional ByVal hKey As RegistryHive = RegistryHive.LocalMachine)
@@ -76,7 +79,11 @@ Public Class CWfxReg
         If Not hObRoot Is Nothing Then
             ' DeleteSubKey throws when the key is missing or still has subkeys, and the exception
             ' is not caught here.
-            hObRoot.DeleteSubKey(SzSec)
+            Try
+                hObRoot.DeleteSubKey(SzSec)
+            Finally
+                hObRoot.Close()
+            End Try
         End If
     End Sub
     Public Sub New()

@@ -36,7 +36,6 @@
 #define ERROR_ALREADY_EXISTS 183
 #define ERROR_INVALID_ADDRESS 487
 #define FILE_MAP_WRITE 2
-#define VT_I4 3
 
 static __thread int last_error;
 
@@ -258,11 +257,12 @@ static int hold(int fd, const char *shm_name)
 
 static void shm_name_of(char *out, const char *name) { snprintf(out, 256, "/%s", name); }
 
-int CreateFileMappingA(int hFile, intptr_t *attributes, int flProtect, int sizeHigh, int sizeLow, const char *name)
+int CreateFileMappingA(int hFile, const void *attributes, int flProtect, int sizeHigh, int sizeLow, const char *name)
 {
     char shm_name[256];
     off_t size = ((off_t)(unsigned int)sizeHigh << 32) | (unsigned int)sizeLow;
-    /* Only the paging-file form (INVALID_HANDLE_VALUE) with a name is used by the callers. */
+    /* Only the paging-file form (INVALID_HANDLE_VALUE) with a name is used by the callers. The
+     * attributes (a SECURITY_ATTRIBUTES*, NULL for the defaults) are not kept here. */
     if (hFile != -1 || !name || size == 0) { last_error = ERROR_INVALID_PARAMETER; return 0; }
     shm_name_of(shm_name, name);
     for (;;) {
@@ -341,12 +341,10 @@ int MapViewOfFile(int hFileMappingObject, int dwDesiredAccess, int offsetHigh, i
     return (int)(intptr_t)addr;
 }
 
-/* lpBaseAddress is declared ByRef As Object, so it arrives as a VARIANT* holding the view's
- * address as a 32-bit integer (VT_I4, the value at offset 8). */
-int UnmapViewOfFile(const void *variant)
+/* lpBaseAddress is the view's address, as MapViewOfFile returned it. */
+int UnmapViewOfFile(const void *lpBaseAddress)
 {
-    void *addr = variant && *(const unsigned short *)variant == VT_I4
-        ? (void *)(intptr_t)*(const int32_t *)((const char *)variant + 8) : NULL;
+    void *addr = (void *)lpBaseAddress;
     int done = 0;
     pthread_mutex_lock(&views_lock);
     for (int i = 0; i < 64 && !done; i++)

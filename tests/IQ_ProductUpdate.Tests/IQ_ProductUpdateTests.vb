@@ -58,6 +58,52 @@ Public Class IQ_ProductUpdateTests
         Assert.Equal("a d e", Texts())
         m_Data.Clear()
         Assert.Equal(0, m_Data.Count)
+        Assert.Null(m_Data.ListsEx(1))
+        Dim Ui As New CWfxItemUI With {.Max = 1}
+        Ui(0) = "k" : Ui(1) = "v"
+        m_Data.AppendUI(Ui)
+        Assert.Equal("v", m_Data.Lists(1)(1))
+        For I = 2 To 300
+            m_Data.AppendItem()
+            m_Data.Lists(I)(0) = CStr(I)
+        Next
+        m_Data.Remove(260)
+        Assert.Equal("261", m_Data.Lists(260)(0))
+    End Sub
+
+    <Fact>
+    Public Sub FileCountsItsLinesAndKeepsBackslashes()
+        Directory.CreateDirectory(m_Dir)
+        Dim F = m_Dir & "/a.txt", FileX As New CWfxFile
+        File.WriteAllText(F, "a" & vbCrLf & "b" & vbCrLf & "c")
+        FileX.FOpen(F)
+        Assert.Equal(3, FileX.Count)
+        File.WriteAllText(F, "C:\new\readme.txt")
+        FileX.FOpen(F)
+        Assert.Equal(1, FileX.Count)
+        Assert.Equal("C:\new\readme.txt", FileX(0))
+    End Sub
+
+    <Fact>
+    Public Sub MemMapKeepsTextInsideItsLengthAndUnmapsTheView()
+        Dim M As New CWfxMemMap, Name = "iqtest-memmap"
+        Assert.Equal(0, M.Attach(Name, 8))
+        M.SetSz("abcdefghij", 4)
+        Assert.Equal("abcd", M.GetSz())
+        M.CloseMap()
+        Assert.DoesNotContain("/dev/shm/" & Name, File.ReadAllText("/proc/self/maps"))
+        M.Detach()
+    End Sub
+
+    <Fact>
+    Public Sub ACancelledDownloadIsNoSuccess()
+        Install()
+        m_Files("/files/a.dat") = New String("a"c, 1000)
+        Dim D As New CWfxDownload With {.URL = m_Url & "/files/a.dat"}, Completed = False
+        AddHandler D.DownloadCancel, Sub(ByRef Break As Boolean) Break = True
+        AddHandler D.DownloadCompleted, Sub() Completed = True
+        Assert.False(D.DownloadAsyncTo(m_Dir & "/a.dat"))
+        Assert.False(Completed)
     End Sub
 
     <Fact>
