@@ -58,6 +58,7 @@ Module AppMain
                 If (CheckReader()) Then
                     MsgBox("ProductUpdate" & vbCrLf & "is running, please close it first." & vbCrLf, MsgBoxStyle.Exclamation)
                     Application.Exit()
+                    Return
                 End If
             End If
         Next

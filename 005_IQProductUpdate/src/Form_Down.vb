@@ -250,7 +250,7 @@ Public Class Form_Down
         Try
             UpdateList_Parsing(m_UpdateLst)
         Catch ex As Exception
-            EnabledButton(True)
+            m_InfoX_DownloadFailed(ex)
         End Try
     End Sub
 
@@ -497,7 +497,7 @@ Public Class Form_Down
 
         Select Case UCase(CmdX.CmdID)
             Case "INFORMATION"
-                If (CmdX.ActionVal1.Length And CmdX.ActionVal2.Length And CmdX.ActionVal3.Length) <> 0 Then
+                If CmdX.ActionVal1.Length <> 0 And CmdX.ActionVal2.Length <> 0 And CmdX.ActionVal3.Length <> 0 Then
                     Update_StatusMsgEx(CmdX.ActionKey, Color.FromArgb(255, CmdX.ActionVal1, CmdX.ActionVal2, CmdX.ActionVal3))
                 Else
                     Update_StatusMsg(CmdX.ActionKey)
@@ -566,8 +566,8 @@ Public Class Form_Down
                 'HKEY_LOCAL_MACHINE Default
                 RegName = "HKEY_LOCAL_MACHINE\"
                 If (CmdX.ActionVal2.Length() <> 0) Then RegName = CmdX.ActionVal2
-                My.Computer.Registry.SetValue(RegName + "SOFTWARE\Microsoft\Windows\CurrentVersion\", _
-                    "RunOnce", DstFName)
+                My.Computer.Registry.SetValue(RegName + "SOFTWARE\Microsoft\Windows\CurrentVersion\RunOnce", _
+                    m_DownX.SrcFName, DstFName)
                 Cmd_ForVal3(CmdX, DstFName)
 
             Case "MKDIR"

@@ -272,15 +272,23 @@ Public Class IQ_ProductUpdateTests
     Public Sub DefaultRunsEachNewCommandAfterTheReadmeAndLogsItsId()
         Install("5.2.64.3")
         ListOf("5264-3.txt", "I1:INFORMATION(Hello, 0, 0, 255);", "R1:REGEDIT(HKEY_CURRENT_USER, Software\IQTest, Name, Value);",
-               "F1:REPLACE($URL/files/a.dat, _NONE, sub);", "F2:MOVEFILE($URL/files/b.dat, _NONE);", "F3:REPLACE($URL/files/c.dat, _MYDIR);", "X1:INFORMATION(done before);")
+               "F1:REPLACE($URL/files/a.dat, _NONE, sub);", "F2:MOVEFILE($URL/files/b.dat, _NONE);", "F3:REPLACE($URL/files/c.dat, _MYDIR);", "X1:INFORMATION(done before);",
+               "F4:REPLACE($URL/files/d.dat, _NONE, sub, _DELETE);", "F5:REPLACE($URL/files/w.dat, _WINDOWS);", "F6:REPLACE($URL/files/s.dat, _SYSTEM32);", "N1:RUNNEXTTIME($URL/files/setup.exe);")
         m_Files("/files/a.dat") = "A" : m_Files("/files/b.dat") = "B" : m_Files("/files/c.dat") = "C"
+        m_Files("/files/d.dat") = "D" : m_Files("/files/w.dat") = "W" : m_Files("/files/s.dat") = "S" : m_Files("/files/setup.exe") = "E"
+        Directory.CreateDirectory(m_Dir & "/home/Windows/System32")
         File.WriteAllText(m_Dir & "/IQ_ProductUpdate.Log", "X1" & vbCrLf)
         Start("")
         Answer(Hit("5264-3.txt"))
         Answer(Function() Log().Contains("F3"))
         WaitFor(Function() File.ReadAllText(m_Dir & "/Update.ini").Contains("LastDate=" & Date.Now.ToString("yyyy/MM/dd")))
-        Assert.Equal("F1 F2 F3 I1 R1 X1", Log().Replace(vbCrLf, " ").Trim())
+        Assert.Equal("F1 F2 F3 F4 F5 F6 I1 N1 R1 X1", Log().Replace(vbCrLf, " ").Trim())
         Assert.Equal("ABC", File.ReadAllText(m_Dir & "/sub/a.dat") & File.ReadAllText(m_Dir & "/b.dat") & File.ReadAllText(m_Dir & "/c.dat"))
+        Assert.False(File.Exists(m_Dir & "/sub/d.dat"))
+        Assert.Equal("WS", File.ReadAllText(m_Dir & "/home/Windows/w.dat") & File.ReadAllText(m_Dir & "/home/Windows/System32/s.dat"))
+        Dim RunOnce = m_Dir & "/registry/LocalMachine/software/microsoft/windows/currentversion/runonce/values.xml"
+        WaitFor(Function() File.Exists(RunOnce))
+        Assert.Contains("Update\setup.exe<", File.ReadAllText(RunOnce))
         ' Mono writes the registry out a few seconds after the change.
         WaitFor(Function() File.Exists(m_Dir & "/home/.mono/registry/CurrentUser/software/iqtest/values.xml"))
         Assert.Contains(">Value<", File.ReadAllText(m_Dir & "/home/.mono/registry/CurrentUser/software/iqtest/values.xml"))
@@ -345,6 +353,14 @@ Public Class IQ_ProductUpdateTests
         Install("5.2.64.3")
         m_Files("/ProductUpdate/Update.lst") = "core.dat REBOOT"
         m_Files("/ProductUpdate/core.dat") = "core"
+        ' A reader window (here the root window) in the reader's map: /dj warns and ends there, Update.ini untouched.
+        Dim Reader As New CWfxMemMap, X = Process.Start(New ProcessStartInfo("xdotool", "search --maxdepth 0 --name """"") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Reader.Attach("ProductUpdate-O-", 40)
+        Reader.SetSz(X.StandardOutput.ReadToEnd().Trim(), 40)
+        Dim Ini = File.ReadAllBytes(m_Dir & "/Update.ini"), P = Start("/dj")
+        Answer(Function() P.HasExited)
+        Reader.Detach()
+        Assert.Equal(Ini, File.ReadAllBytes(m_Dir & "/Update.ini"))
         Start("/dj")
         Answer(Function() File.Exists(m_Dir & "/Log.txt"))
         Answer(Function() File.Exists(m_Dir & "/home/ShutDown.log"))
