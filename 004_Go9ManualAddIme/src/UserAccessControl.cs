@@ -238,10 +238,11 @@ namespace Go9ManualAddIme
                     }
 
                     string driveLetter = dr.Name.Replace(":\\", "");
+                    string driveFolder = m_virtualStoreFolder3.Replace(m_replaceTag, driveLetter);
                     // A drive without a virtualized folder has nothing to restore and is skipped.
-                    if (Directory.Exists(m_virtualStoreFolder3.Replace(m_replaceTag, driveLetter)))
+                    if (Directory.Exists(driveFolder))
                     {
-                        MoveBackVirtualizedFile(m_virtualStoreFolder3.Replace(m_replaceTag, driveLetter), false);
+                        MoveBackVirtualizedFile(driveFolder, false);
                     }
                 }
 
