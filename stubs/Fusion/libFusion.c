@@ -1,6 +1,6 @@
 /* Stand-in for Windows' Fusion.dll (the global assembly cache), built to bin/libFusion.so.
  * Exports CreateAssemblyCache; its object has IUnknown's three slots, then IAssemblyCache's
- * five methods in the order of 003_GacUtil/src/IAssemblyCache.cs.
+ * five methods in the order of src/GacUtil/IAssemblyCache.cs.
  * The cache is a folder: $GOING_GAC_DIR, by default $HOME/.going-gac. InstallAssembly copies
  * the manifest file to <cache>/<name>/<file>, where <name> is the file name without its
  * extension; UninstallAssembly removes <cache>/<name>. */
