@@ -397,9 +397,6 @@ namespace Go9ManualAddIme
         /// </summary>
         static private void SetRegistryRunOnceHandler(string profileFilePath, CommandArgv regMode, string executeApp)
         {
-            //讀取Going9的安裝路徑
-            string AppDir = Go9.GetGoing9InstallDir();
-
             string KeyPath = "Going9Hive\\Software\\Microsoft\\Windows\\CurrentVersion\\RunOnce";
             string Args;
 
