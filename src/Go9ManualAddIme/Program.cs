@@ -84,10 +84,7 @@ namespace Go9ManualAddIme
                     new GoingDeployHandler().DeployProfile();
                     break;
                 case CommandArgv.CopyDeployData:
-                    {
-                        CommandArgvData cmdSecData = GetCommandArgvData(argv, 1);
-                        new GoingDeployHandler().CopyDeployData(cmdSecData);
-                    }
+                    new GoingDeployHandler().CopyDeployData(GetCommandArgvData(argv, 1));
                     break;
                 case CommandArgv.DeleteDeployData:
                     new GoingDeployHandler().DeleteDeployData();
