@@ -189,16 +189,16 @@ namespace Go9ManualAddIme
 
         static private CommandArgvData GetCommandArgvData(string[] argv, int index)
         {
-            CommandArgvData CmdAc;
-            CmdAc.ArgvData = "";
+            CommandArgvData argvData;
+            argvData.ArgvData = "";
 
             // An index past the end yields an empty ArgvData rather than throwing.
             if (argv.Length < (index + 1))
             {
-                return CmdAc;
+                return argvData;
             }
-            CmdAc.ArgvData = argv[index];
-            return CmdAc;
+            argvData.ArgvData = argv[index];
+            return argvData;
         }
 
         /// <summary>
@@ -258,16 +258,16 @@ namespace Go9ManualAddIme
         
         static private string ConvertToArgumentsLine(string[] argv)
         {
-            System.Text.StringBuilder RlStr = new System.Text.StringBuilder();
-            foreach (string atom in argv)
+            System.Text.StringBuilder argumentsLine = new System.Text.StringBuilder();
+            foreach (string argument in argv)
             {
-                if (RlStr.Length > 0)
+                if (argumentsLine.Length > 0)
                 {
-                    RlStr.Append(" ");
+                    argumentsLine.Append(" ");
                 }
-                RlStr.Append(atom);
+                argumentsLine.Append(argument);
             }  
-            return RlStr.ToString();
+            return argumentsLine.ToString();
         }
 
         /// <summary>
@@ -376,16 +376,16 @@ namespace Go9ManualAddIme
         static private void RegGoing9HiveProcess(CommandArgv regMode)
         {
             string AppDir = Go9.GetGoing9InstallDir();
-            WindowsProfileHandler<CommandArgv> WPH_obj = new WindowsProfileHandler<CommandArgv>();
+            WindowsProfileHandler<CommandArgv> profileHandler = new WindowsProfileHandler<CommandArgv>();
             // The path is quoted so the run-once command survives spaces in the install directory.
             // The command takes no switch and so opens the default UI at logon.
-            WPH_obj.FindProfile(WindowsProfileHandler<CommandArgv>.SearchType.Both, SetRegistryRunOnceHandler, regMode, "\"" + AppDir + "\\Go9ManualAddIme.exe\"");   
+            profileHandler.FindProfile(WindowsProfileHandler<CommandArgv>.SearchType.Both, SetRegistryRunOnceHandler, regMode, "\"" + AppDir + "\\Go9ManualAddIme.exe\"");   
         }
 
         static private void DeployRunOnceAPP_ForAllUser_DefaultUser(CommandArgv regMode, string executeApp)
         {
-            WindowsProfileHandler<CommandArgv> WPH_obj = new WindowsProfileHandler<CommandArgv>();
-            WPH_obj.FindProfile(WindowsProfileHandler<CommandArgv>.SearchType.Both, SetRegistryRunOnceHandler, regMode, executeApp);            
+            WindowsProfileHandler<CommandArgv> profileHandler = new WindowsProfileHandler<CommandArgv>();
+            profileHandler.FindProfile(WindowsProfileHandler<CommandArgv>.SearchType.Both, SetRegistryRunOnceHandler, regMode, executeApp);            
         }
 
         /// <summary>
