@@ -224,11 +224,11 @@ namespace  Go9Resources
         /// <returns></returns>
         public static StatusItem GetStatusItemByIndex(string Itemindex)
         {
-            uint tempNum = 0;
+            uint index = 0;
             // Non-numeric, empty or negative text fails uint parsing and maps to Undefined.
-            if (uint.TryParse(Itemindex, out tempNum))
+            if (uint.TryParse(Itemindex, out index))
             {
-                return GetStatusItemByIndex(tempNum);
+                return GetStatusItemByIndex(index);
             }
             else
             {
@@ -481,17 +481,17 @@ namespace  Go9Resources
             {
                 // The resource name is the enum name plus SKIN_EXT_NAME, e.g. NewLogo becomes
                 // "NewLogo_U".
-                object var = global::Go9Resources.Properties.Resources.ResourceManager.GetObject(sbIconInfo.ToString() + SKIN_EXT_NAME, Go9Resources.Properties.Resources.Culture);
+                object resource = global::Go9Resources.Properties.Resources.ResourceManager.GetObject(sbIconInfo.ToString() + SKIN_EXT_NAME, Go9Resources.Properties.Resources.Culture);
 
                 //避免讀取原始用來顯示的DllResource,造成要記憶體級數變大。
-                if (var == null)
+                if (resource == null)
                 {
-                    var = global::Go9Resources.Properties.Resources.NotFoundImg;
+                    resource = global::Go9Resources.Properties.Resources.NotFoundImg;
                 }
 
                 // A resource that is not a Bitmap makes this cast throw. The error is logged and
                 // NotFoundImg is returned.
-                return (Bitmap)var;
+                return (Bitmap)resource;
             }
             catch (Exception err)
             {
