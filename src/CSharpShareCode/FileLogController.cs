@@ -108,24 +108,24 @@ namespace CSharpShareCode
         /// <summary>
         /// 寫入Error紀錄到Log檔。
         /// </summary>
-        /// <param name="targetFolder">儲存目標檔案路徑。</param>
+        /// <param name="logFilePath">儲存目標檔案路徑。</param>
         /// <param name="actionName">動作名稱。</param>
         /// <param name="errException">錯誤發生時產生的Exception物件。</param>
         /// <param name="logMessage">Log訊息。</param>
-        public static void WriteErrLogToFolder(string targetFolder, string actionName, Exception errException, params String[] logMessage)
+        public static void WriteErrLogToFolder(string logFilePath, string actionName, Exception errException, params String[] logMessage)
         {
              
             try
             {
-                // targetFolder holds the full log file path, not a folder. Only its parent
+                // logFilePath is the log file's full path, not its folder. Only its parent
                 // directory is checked, and if that directory is missing the record is dropped
                 // without creating it.
-                if (!Directory.Exists(Path.GetDirectoryName(targetFolder)))
+                if (!Directory.Exists(Path.GetDirectoryName(logFilePath)))
                     return;
 
                 // Opens the file in append mode and creates it if missing, so records from every
                 // run build up in one file.
-                using (StreamWriter errWriter = new StreamWriter(targetFolder, true, Encoding.UTF8))
+                using (StreamWriter errWriter = new StreamWriter(logFilePath, true, Encoding.UTF8))
                 {
                     errWriter.WriteLine("來源名稱　	:　" + actionName);
                     errWriter.WriteLine("紀錄日期　	: " + DateTime.Now.ToShortDateString() + " " + DateTime.Now.ToShortTimeString());
