@@ -28,9 +28,9 @@ namespace Go9ManualAddIme
         private StringBuilder m_programDataFolder;
         private string m_virtualStoreBackFolder;
         private string m_virtualStoreFolder;
-        private string m_virtualStoreFolder2;
-        private string m_virtualStoreFolder3;
-        private string m_virtualStoreFolder4;
+        private string m_virtualStoreGoing9Folder;
+        private string m_virtualizedDriveFolderTemplate;
+        private string m_virtualizedAppDataFolder;
 
         private string m_swfInstaller = "SwfInstaller.dat";
         private string m_winRegswfinfo = "winregswfinfo.dat";
@@ -57,13 +57,13 @@ namespace Go9ManualAddIme
             // Store paths are built from the current user's profile folder. When run elevated,
             // they point at the profile of whichever account the process runs as.
             m_virtualStoreFolder = m_profileFolder.ToString() + "\\AppData\\Local\\VirtualStore\\ProgramData";
-            m_virtualStoreFolder2 = m_profileFolder.ToString() + "\\AppData\\Local\\VirtualStore\\ProgramData\\Contoso Labs\\Going9";
+            m_virtualStoreGoing9Folder = m_profileFolder.ToString() + "\\AppData\\Local\\VirtualStore\\ProgramData\\Contoso Labs\\Going9";
 
             // %replace% is later replaced by a drive letter. For drive "C:\" the result is
             // ...\Virtualized\C\ProgramData\....
-            m_virtualStoreFolder3 = m_profileFolder.ToString() + "\\AppData\\Local\\Microsoft\\Windows\\Temporary Internet Files\\Virtualized\\" + m_replaceTag + "\\ProgramData\\Contoso Labs\\Going9\\";
+            m_virtualizedDriveFolderTemplate = m_profileFolder.ToString() + "\\AppData\\Local\\Microsoft\\Windows\\Temporary Internet Files\\Virtualized\\" + m_replaceTag + "\\ProgramData\\Contoso Labs\\Going9\\";
             // The ":\" of the app-data path is collapsed, so "C:\X" becomes "...\Virtualized\C\X".
-            m_virtualStoreFolder4 = m_profileFolder.ToString() + "\\AppData\\Local\\Microsoft\\Windows\\Temporary Internet Files\\Virtualized\\" + Go9.GetAppDataGoing32Dir().Replace(":\\", "\\");
+            m_virtualizedAppDataFolder = m_profileFolder.ToString() + "\\AppData\\Local\\Microsoft\\Windows\\Temporary Internet Files\\Virtualized\\" + Go9.GetAppDataGoing32Dir().Replace(":\\", "\\");
 
             m_virtualStoreBackFolder = m_profileFolder.ToString() + "\\AppData\\Local\\VirtualStore\\ProgramData\\Contoso Labs\\";
         }
@@ -170,9 +170,9 @@ namespace Go9ManualAddIme
 
             try
             {
-                if (Directory.Exists(m_virtualStoreFolder4))
+                if (Directory.Exists(m_virtualizedAppDataFolder))
                 {
-                    Directory.Delete(m_virtualStoreFolder4, true);
+                    Directory.Delete(m_virtualizedAppDataFolder, true);
                 }
             }
             catch (Exception )
@@ -182,7 +182,7 @@ namespace Go9ManualAddIme
             try
             {
                 MoveVirtualizedFile(m_virtualStoreFolder);
-                MoveVirtualizedFile(m_virtualStoreFolder2);
+                MoveVirtualizedFile(m_virtualStoreGoing9Folder);
 
                 // Only fixed-type drives are scanned. Skipping removable, network and unknown
                 // drives avoids prompts and slow or absent media.
@@ -201,7 +201,7 @@ namespace Go9ManualAddIme
                     }
 
                     string driveLetter = dr.Name.Replace(":\\", "");
-                    MoveVirtualizedFile(m_virtualStoreFolder3.Replace(m_replaceTag, driveLetter));
+                    MoveVirtualizedFile(m_virtualizedDriveFolderTemplate.Replace(m_replaceTag, driveLetter));
                 }
             }
             catch (Exception )
@@ -238,7 +238,7 @@ namespace Go9ManualAddIme
                     }
 
                     string driveLetter = dr.Name.Replace(":\\", "");
-                    string driveFolder = m_virtualStoreFolder3.Replace(m_replaceTag, driveLetter);
+                    string driveFolder = m_virtualizedDriveFolderTemplate.Replace(m_replaceTag, driveLetter);
                     // A drive without a virtualized folder has nothing to restore and is skipped.
                     if (Directory.Exists(driveFolder))
                     {
@@ -246,7 +246,7 @@ namespace Go9ManualAddIme
                     }
                 }
 
-                MoveBackVirtualizedFile(m_virtualStoreFolder2, true);
+                MoveBackVirtualizedFile(m_virtualStoreGoing9Folder, true);
 
             }
             catch (Exception )
