@@ -1,7 +1,7 @@
 /*
  * Stand-in for shell32.dll (Windows), built into bin/libshell32.so, where Mono resolves
  * "shell32.dll". Only the function that the parts call:
- *   SHGetSpecialFolderPath  (004 UserAccessControl: CSIDL_PROFILE and CSIDL_COMMON_APPDATA)
+ *   SHGetSpecialFolderPath  (Go9ManualAddIme's UserAccessControl: CSIDL_PROFILE and CSIDL_COMMON_APPDATA)
  *
  * CSIDL_PROFILE is $HOME; CSIDL_COMMON_APPDATA is the folder that the setting
  * GOING_COMMON_APPDATA names, by default $HOME/ProgramData. Nothing is created.
