@@ -37,7 +37,7 @@ namespace ObriVex
             m_isWaitClose = true;
         }
         
-        private void SecurityDataVerifier_Load(object sender, System.EventArgs e)
+        private void LoadingForm_Load(object sender, System.EventArgs e)
         {
             // Without this timer the close flag is never read.
             this.tProgress.Start();            
@@ -94,7 +94,7 @@ namespace ObriVex
             this.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen;
             this.Text = "資料載入中 請稍候...";
             this.TopMost = true;
-            this.Load += new System.EventHandler(this.SecurityDataVerifier_Load);
+            this.Load += new System.EventHandler(this.LoadingForm_Load);
             this.ResumeLayout(false);
 
         }
