@@ -69,7 +69,7 @@ namespace BrinerioRSvrABackDB
             // After 1000 ms the timer fires on a thread-pool thread, which shows the waiting
             // window in its own message loop.
             m_tLoadingTimer.Interval = 1000;
-            m_tLoadingTimer.Elapsed += tProcess_Elapsed;
+            m_tLoadingTimer.Elapsed += m_tLoadingTimer_Elapsed;
             m_tLoadingTimer.SetLoadingForm += new SetLoadingFormReference(SetFrmLoadingReference);
 
             m_tLoadingTimer.Enabled = true;
@@ -147,7 +147,7 @@ namespace BrinerioRSvrABackDB
         /// </summary>
         /// <param name="sender"></param>
         /// <param name="e"></param>
-        private void tProcess_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
+        private void m_tLoadingTimer_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
         {
             // The timer is stopped first, so only one waiting window opens. Application.Run blocks
             // this thread until the window closes, and using disposes it afterwards. (Not ShowDialog:
