@@ -361,7 +361,7 @@ namespace ObriVex
                         }
                         // Bumping SECURITY_CHECK_VERSION therefore forces the full scan once more
                         // on every machine. It also changes the log file name.
-                        this.setConifguration(SECURITY_VERSION_TAG, SECURITY_CHECK_VERSION);
+                        this.setConfiguration(SECURITY_VERSION_TAG, SECURITY_CHECK_VERSION);
                         pt.TProcessResult(true);
                     }
                     else
@@ -440,7 +440,7 @@ namespace ObriVex
         /// </summary>
         private bool isSameVersion()
         {
-            if (GetConifguration(SecurityDataVerifier.SECURITY_VERSION_TAG, "") ==
+            if (GetConfiguration(SecurityDataVerifier.SECURITY_VERSION_TAG, "") ==
                 SecurityDataVerifier.SECURITY_CHECK_VERSION)
                 return true;
             else
@@ -930,7 +930,7 @@ namespace ObriVex
         /// <param name="name">固定鍵內容</param>
         /// <param name="defaultValue">預設值內容</param>
         /// <returns>若無固定鍵則回應預設值，若有固定鍵則回應指定的內容</returns>
-        private string GetConifguration(string name, string defaultValue)
+        private string GetConfiguration(string name, string defaultValue)
         {
             // A missing key is written to the exe config with the default value, so the first read
             // creates SECURITY_VERSION with an empty value.
@@ -951,7 +951,7 @@ namespace ObriVex
         /// </summary>
         /// <param name="name"></param>
         /// <param name="value"></param>
-        private void setConifguration(string name, string value)
+        private void setConfiguration(string name, string value)
         {
             Configuration config = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None);
             // The key is removed before Add because Add does not replace an existing key.
