@@ -797,7 +797,7 @@ namespace ObriVex
 
                 // All deletes share one transaction. An exception rolls back every deletion made
                 // so far in this pass and fails the step.
-                System.Data.SQLite.SQLiteTransaction transactionHandle = (System.Data.SQLite.SQLiteTransaction)profileCtrl.BeginTransaction();
+                System.Data.SQLite.SQLiteTransaction transactionHandle = profileCtrl.BeginTransaction();
 
                 try
                 {
