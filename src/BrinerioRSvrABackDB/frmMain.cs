@@ -134,7 +134,7 @@ namespace BrinerioRSvrABackDB
                 if (!Directory.Exists(targetFolder))
                     Directory.CreateDirectory(targetFolder);
             }
-            catch (System.Exception ex)
+            catch (System.Exception)
             {
                 return "";
             }

@@ -56,7 +56,7 @@ namespace ObriVex
                 targetPro.WaitForExit();
                 targetPro.Dispose();
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 // Any exception counts as failure, including a process that exited between listing
                 // and this call, where GetProcessById throws.

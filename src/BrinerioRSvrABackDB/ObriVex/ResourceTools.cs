@@ -32,7 +32,7 @@ namespace ObriVex
                         if (tarFileInfo.Exists)
                             tarFileInfo.Delete();
                     }
-                    catch (Exception e)
+                    catch (Exception)
                     {
                         continue;
                     }
