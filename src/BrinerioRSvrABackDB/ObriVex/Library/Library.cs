@@ -79,12 +79,10 @@ namespace ObriVex.Library
         /// <returns></returns>
         private static bool FindAsciiChar(string keyString)
         {
-            char ch;
             int chAscii;
             
-            foreach (char wchar in keyString)
+            foreach (char ch in keyString)
             {
-                ch = wchar;
                 chAscii = Convert.ToInt32(ch);
                 // Any code point from 0x00 to 0xFF other than '-' counts, so Latin-1 letters and
                 // spaces are rejected along with ASCII.
