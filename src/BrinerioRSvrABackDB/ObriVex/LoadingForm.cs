@@ -338,12 +338,11 @@ namespace ObriVex
                 tProcess.Stop();
                 this.CleanPhTabUserDB();
                 //如果版本比上次處理的還舊，就重新執行開啟時的掃描檢查
-                bool isSameVersion = this.isSameVersion();
                 // The steps are joined with a non-short-circuit &, so every repair step runs even
                 // after an earlier one fails. The version is recorded only when all of them return
                 // true, so a failed run is repeated at the next start. `!=` binds tighter than
                 // `&`, so the last term is just the index result.
-                if (!isSameVersion | this.m_forceMode)
+                if (!this.isSameVersion() | this.m_forceMode)
                 {
                     //先逐一次進行修復動作
                     if (RepairDB(SecurityDataVerifier.PROFILE_DB_NAME) &
