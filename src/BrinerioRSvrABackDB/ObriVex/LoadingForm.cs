@@ -787,7 +787,7 @@ namespace ObriVex
         private bool VerifierData()
         {
             this.AddInformationInTitle("-個人詞庫");
-            int removeLength = 0;
+            int unrepairedCount = 0;
             StringBuilder strb = new StringBuilder();
             List<VerifierType> iskeyProblem = null;
             using (Go9Util.Database.Controller.ProfileController profileCtrl = new Go9Util.Database.Controller.ProfileController())
@@ -822,12 +822,12 @@ namespace ObriVex
                             iskeyProblem.Add(VerifierType.BrinerioKeyProblem);
                             isInvalid = true;
 
-                            // removeLength counts the entry when Delete fails or the count is still
+                            // unrepairedCount counts the entry when Delete fails or the count is still
                             // nonzero afterwards. Only a successful delete is logged as fixed.
                             if (!profileCtrl.Delete(profile, true) ||
                                 profileCtrl.GetCountByByBPMFNBrinerioNPattern(profile) != 0)
                             {
-                                removeLength += 1;
+                                unrepairedCount += 1;
                             }
                             else
                             {
@@ -840,12 +840,12 @@ namespace ObriVex
                         {
                             isInvalid = true;
                             iskeyProblem.Add(VerifierType.DataVerifierProblem);
-                            // A Delete that returns false counts toward removeLength and is not
+                            // A Delete that returns false counts toward unrepairedCount and is not
                             // logged as fixed. After a successful delete, an entry with
                             // IsLengthVerifierFail set skips the report below.
                             if (!profileCtrl.Delete(profile, true))
                             {
-                                removeLength += 1;
+                                unrepairedCount += 1;
                             }
                             else if (ObriVex.Library.UserDicRuleProvider.IsLengthVerifierFail)
                             {
@@ -911,9 +911,9 @@ namespace ObriVex
 
                 // Any entry counted as unrepaired makes this step return false, which keeps the
                 // version from being recorded.
-                if (removeLength > 0)
+                if (unrepairedCount > 0)
                 {
-                    this.ShowMessageBox("偵測 " + removeLength + " 筆異常詞庫資料，但無法自動幫您修復，請查閱輸入法記錄檔",
+                    this.ShowMessageBox("偵測 " + unrepairedCount + " 筆異常詞庫資料，但無法自動幫您修復，請查閱輸入法記錄檔",
                         MessageBoxButtons.OK, MessageBoxIcon.Hand);
                 }
                 else
