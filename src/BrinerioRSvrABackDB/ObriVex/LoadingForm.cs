@@ -789,7 +789,7 @@ namespace ObriVex
             this.AddInformationInTitle("-個人詞庫");
             int unrepairedCount = 0;
             StringBuilder strb = new StringBuilder();
-            List<VerifierType> iskeyProblem = null;
+            List<VerifierType> problemTypes = null;
             using (Go9Util.Database.Controller.ProfileController profileCtrl = new Go9Util.Database.Controller.ProfileController())
             {
                 profileCtrl.SetFolderPath(this.TargetFolderPath);
@@ -812,14 +812,14 @@ namespace ObriVex
                         // The title changes once per entry, and each change waits on the UI
                         // thread.
                         this.AddInformationInTitle("-個人詞庫" + _curCount.ToString() + "/" + dataCollection.Count);
-                        iskeyProblem = new List<VerifierType>();
+                        problemTypes = new List<VerifierType>();
                         bool isInvalid = false;
                         bool isFixSuccess = false;
                         // When GetCountByByBPMFNBrinerioNPattern returns 0, the entry is marked
                         // BrinerioKeyProblem and deleted.
                         if (profileCtrl.GetCountByByBPMFNBrinerioNPattern(profile) == 0)
                         {
-                            iskeyProblem.Add(VerifierType.BrinerioKeyProblem);
+                            problemTypes.Add(VerifierType.BrinerioKeyProblem);
                             isInvalid = true;
 
                             // unrepairedCount counts the entry when Delete fails or the count is still
@@ -839,7 +839,7 @@ namespace ObriVex
                             profile.pattern))
                         {
                             isInvalid = true;
-                            iskeyProblem.Add(VerifierType.DataVerifierProblem);
+                            problemTypes.Add(VerifierType.DataVerifierProblem);
                             // A Delete that returns false counts toward unrepairedCount and is not
                             // logged as fixed. After a successful delete, an entry with
                             // IsLengthVerifierFail set skips the report below.
@@ -859,7 +859,7 @@ namespace ObriVex
                         if (isInvalid)
                         {
                             strb.Append("異常類型 : ");
-                            foreach (VerifierType vType in iskeyProblem)
+                            foreach (VerifierType vType in problemTypes)
                             {
                                 strb.Append(vType.ToString());
                             }
