@@ -568,9 +568,9 @@ namespace ObriVex
 
                 //檢查該資料庫的完整性
                 string arguments = "\"" + fiTargetDB.FullName + "\" \"pragma integrity_check\"";
-                RunProcessResult database_integrity_check_Result = this.RunProcess(fiExecutableFile, TargetFolderPath, arguments, ref strbLog);
+                RunProcessResult runResult = this.RunProcess(fiExecutableFile, TargetFolderPath, arguments, ref strbLog);
                 //若發現檢驗結果，回應碼為ok，則不進行修復流程
-                if (database_integrity_check_Result.OutputResult.Trim().Equals("ok"))
+                if (runResult.OutputResult.Trim().Equals("ok"))
                 {
                     return true;
                 }
@@ -580,16 +580,16 @@ namespace ObriVex
                 const int __OK = 0;
                 const int __BUSY = 7;
                 const int __CORRUPT = 11;
-                if (database_integrity_check_Result.ExitCode != __OK &&
-                    database_integrity_check_Result.ExitCode != __BUSY &&
-                    database_integrity_check_Result.ExitCode != __CORRUPT)
+                if (runResult.ExitCode != __OK &&
+                    runResult.ExitCode != __BUSY &&
+                    runResult.ExitCode != __CORRUPT)
                 {
                     throw new Exception("SQLite引擎未成功執行 : " + Environment.NewLine +
-                        database_integrity_check_Result.ErrorOutputResult);
+                        runResult.ErrorOutputResult);
                 }
 
                 strbLog.Append("資料庫完整性偵測_發現結構或內容不完整" + Environment.NewLine + 
-                    database_integrity_check_Result.OutputResult + Environment.NewLine);
+                    runResult.OutputResult + Environment.NewLine);
 
                 //先將檔案複製到別的地方做為備份，因為底下有暴力的刪除指令，可能導致資料徹底毀損
                 string backupPath = CSharpShareCode.Go9.GetAppDataGoing32Dir() +
@@ -618,7 +618,7 @@ namespace ObriVex
                 arguments = "Dump \"" + fiTargetRepairDB.FullName + "\" \"" + fiTargetSQLDumpFile.FullName + "\"";
                 // The batch file gets a verb ("Dump" or "Create") and two quoted paths. It runs
                 // with the executable's folder as its working directory.
-                database_integrity_check_Result = this.RunProcess(fiExecutableFileBat,
+                runResult = this.RunProcess(fiExecutableFileBat,
                     Path.GetDirectoryName(Application.ExecutablePath),
                     arguments, ref strbLog);
                 //重構檔案
@@ -627,7 +627,7 @@ namespace ObriVex
                 if (!fiTargetSQLDumpFile.Exists)
                 {
                     throw new Exception("[修復]Dump Database Data Fail" + Environment.NewLine + 
-                        database_integrity_check_Result.ErrorOutputResult);
+                        runResult.ErrorOutputResult);
                 }
                 //刪除此資料庫
                 if (!deleteFile(fiTargetRepairDB))
@@ -636,7 +636,7 @@ namespace ObriVex
                 }
                 //根據所匯出的SQL檔案產生資料庫檔
                 arguments = "Create \"" + fiTargetRepairDB.FullName + "\" \"" + fiTargetSQLDumpFile.FullName + "\"";
-                database_integrity_check_Result = this.RunProcess(
+                runResult = this.RunProcess(
                     fiExecutableFileBat, 
                     Path.GetDirectoryName(Application.ExecutablePath), 
                     arguments, 
@@ -645,7 +645,7 @@ namespace ObriVex
                 if (!fiTargetRepairDB.Exists)
                 {
                     throw new Exception("[修復]無法產生還原檔" + Environment.NewLine + 
-                        database_integrity_check_Result.ErrorOutputResult);
+                        runResult.ErrorOutputResult);
                 }
                 strbLog.Append("[修復]開始還原..." + Environment.NewLine);
                 //複製出新的資料庫檔
