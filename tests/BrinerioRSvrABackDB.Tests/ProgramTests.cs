@@ -10,7 +10,7 @@ using Xunit;
 /// Runs bin/BrinerioRSvrABackDB.exe as a user does, from a temporary copy of the install folder
 /// (so its .config starts clean) with a temporary HOME, beside a running stand-in server.
 /// </summary>
-public class JobTests
+public class ProgramTests
 {
     static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
 
