@@ -764,14 +764,14 @@ namespace ObriVex
             {
                 this.AddInformationInTitle("-清除舊的語意資訊檔");
                 strbLog.AppendLine("[開始]清除舊的語意資訊檔");
-                FileInfo tempfi = new FileInfo(Path.Combine(CSharpShareCode.Go9.GetGoing9InstallDir(), @"PhTab\USER.~DB"));
-                if (tempfi.Exists) tempfi.Delete();
-                FileInfo tempfi1 = new FileInfo(Path.Combine(CSharpShareCode.Go9.GetGoing9InstallDir(), @"PhTab\USER.~IC"));
-                if (tempfi1.Exists) tempfi1.Delete();
-                FileInfo tempfi2 = new FileInfo(Path.Combine(CSharpShareCode.Go9.GetGoing9InstallDir(), @"PhTab\USER.DIC"));
-                if (tempfi2.Exists) tempfi2.Delete();
-                FileInfo tempfi3 = new FileInfo(Path.Combine(CSharpShareCode.Go9.GetGoing9InstallDir(), @"PhTab\USER.UDB"));
-                if (tempfi3.Exists) tempfi3.Delete();
+                FileInfo fiUserDB = new FileInfo(Path.Combine(CSharpShareCode.Go9.GetGoing9InstallDir(), @"PhTab\USER.~DB"));
+                if (fiUserDB.Exists) fiUserDB.Delete();
+                FileInfo fiUserIC = new FileInfo(Path.Combine(CSharpShareCode.Go9.GetGoing9InstallDir(), @"PhTab\USER.~IC"));
+                if (fiUserIC.Exists) fiUserIC.Delete();
+                FileInfo fiUserDIC = new FileInfo(Path.Combine(CSharpShareCode.Go9.GetGoing9InstallDir(), @"PhTab\USER.DIC"));
+                if (fiUserDIC.Exists) fiUserDIC.Delete();
+                FileInfo fiUserUDB = new FileInfo(Path.Combine(CSharpShareCode.Go9.GetGoing9InstallDir(), @"PhTab\USER.UDB"));
+                if (fiUserUDB.Exists) fiUserUDB.Delete();
                 strbLog.AppendLine("[完成]清除舊的語意資訊檔");
             }
             catch (Exception ex)
