@@ -580,18 +580,9 @@ internal partial class Module1
 	[return: MarshalAs(UnmanagedType.U1)]
 	internal static bool NeedToRenewUI()
 	{
-		int num;
 		// The result is true on any thread other than the one recorded as the UI's native thread.
 		// Callers then rebuild the managed UI for the calling thread.
-		if (Module1.GetCurrentThreadId() != UIWrapperSharedData.g_uiNativeThreadID)
-		{
-			num = 1;
-		}
-		else
-		{
-			num = 0;
-		}
-		return (byte)num != 0;
+		return Module1.GetCurrentThreadId() != UIWrapperSharedData.g_uiNativeThreadID;
 	}
 
 	internal static void EnsureNotifyController()
@@ -663,54 +654,13 @@ internal partial class Module1
 	[return: MarshalAs(UnmanagedType.U1)]
 	internal static bool IsSafeToRunManagedCode()
 	{
-		int num;
 		// uint.MaxValue in __native_dllmain_reason means no loader reason is recorded, which
 		// allows managed code. Otherwise it is allowed when __native_vcclrit_reason holds a value.
 		// Failing that, it is allowed only when the DllMain reason is neither 1 (process attach)
 		// nor 0 (process detach), since managed code must not run during those two calls.
-		if (Module1.__native_dllmain_reason == uint.MaxValue)
-		{
-			num = 0;
-		}
-		else
-		{
-			num = 1;
-		}
-		bool result;
-		if ((byte)num == 0)
-		{
-			result = true;
-		}
-		else
-		{
-			int num2;
-			if (Module1.__native_vcclrit_reason == uint.MaxValue)
-			{
-				num2 = 0;
-			}
-			else
-			{
-				num2 = 1;
-			}
-			if ((byte)num2 != 0)
-			{
-				result = true;
-			}
-			else
-			{
-				int num3;
-				if ((byte)((int)((Module1.__native_dllmain_reason != 1u) ? 0 : 1)) == 0 && (byte)((int)((Module1.__native_dllmain_reason != 0u) ? 0 : 1)) == 0)
-				{
-					num3 = 1;
-				}
-				else
-				{
-					num3 = 0;
-				}
-				result = (byte)num3 != 0;
-			}
-		}
-		return result;
+		return Module1.__native_dllmain_reason == uint.MaxValue
+			|| Module1.__native_vcclrit_reason != uint.MaxValue
+			|| (Module1.__native_dllmain_reason != 1u && Module1.__native_dllmain_reason != 0u);
 	}
 
 	internal unsafe static int DoNothing(void* cookie)
@@ -724,18 +674,9 @@ internal partial class Module1
 	[return: MarshalAs(UnmanagedType.U1)]
 	internal static bool NeedsInitialization()
 	{
-		int num;
 		// Initialization is needed in one of two cases. Either nu() holds while hg is still false,
 		// or nv() holds while hj is false and the native startup state is still 0.
-		if ((Module1.nu() && !Module1.hg) || (Module1.nv() && !Module1.hj && (int)Module1.__native_startup_state == 0))
-		{
-			num = 1;
-		}
-		else
-		{
-			num = 0;
-		}
-		return (byte)num != 0;
+		return (Module1.nu() && !Module1.hg) || (Module1.nv() && !Module1.hj && Module1.__native_startup_state == 0);
 	}
 
 	internal static void ResetRegisteredForUnload()
@@ -981,16 +922,7 @@ internal partial class Module1
 	[return: MarshalAs(UnmanagedType.U1)]
 	internal static bool IsAtExitLockInitialized()
 	{
-		int num;
-		if (Module1.pd() == null)
-		{
-			num = 0;
-		}
-		else
-		{
-			num = 1;
-		}
-		return (byte)num != 0;
+		return Module1.pd() != null;
 	}
 
 	[DebuggerStepThrough]
