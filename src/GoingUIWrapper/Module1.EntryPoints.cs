@@ -25,8 +25,7 @@ internal partial class Module1
 
     internal static unsafe void SetImeWnd(GoingUIServices* t, HWND__* imeWnd)
     {
-        System.IntPtr imeWndPtr = new System.IntPtr(imeWnd);
-        UiLayer.Instance.ImeWnd = imeWndPtr;
+        UiLayer.Instance.ImeWnd = new System.IntPtr(imeWnd);
     }
 
     internal static unsafe int GetSelectedIndexOf1DCandidate(GoingUIServices* t)
@@ -147,7 +146,6 @@ internal partial class Module1
     {
         // Each call wraps the server services pointer in a new wrapper and hands it to the status
         // window.
-        GOImeClientClrWrapperImpl wrapper = new GOImeClientClrWrapperImpl(t);
-        UIWrapperBase<IMEStatusForm>.Instance().SetGOImeClientClrWrapper(wrapper);
+        UIWrapperBase<IMEStatusForm>.Instance().SetGOImeClientClrWrapper(new GOImeClientClrWrapperImpl(t));
     }
 }

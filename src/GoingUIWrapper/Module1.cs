@@ -352,8 +352,7 @@ internal partial class Module1
 
 	internal unsafe static void SetImeWindow(GoingUIServices* t, HWND__* imeWnd)
 	{
-		IntPtr imeWnd2 = new IntPtr((void*)imeWnd);
-		UiLayer.Instance.ImeWnd = imeWnd2;
+		UiLayer.Instance.ImeWnd = new IntPtr(imeWnd);
 	}
 
 	internal unsafe static void OnKernelInitialized(GoingUIServices* t)
@@ -436,8 +435,6 @@ internal partial class Module1
 	{
 		// If construction throws, flag stays false and the finally block hands the slot to delete.
 		// A null _Ptr skips construction but still counts as success.
-		al* ptr = _Ptr;
-		void* cpblk = _Ptr;
 		bool flag = false;
 		try
 		{
@@ -451,7 +448,7 @@ internal partial class Module1
 		{
 			if (!flag)
 			{
-				Module1.delete(ptr, cpblk);
+				Module1.delete(_Ptr, _Ptr);
 			}
 		}
 	}
@@ -460,8 +457,6 @@ internal partial class Module1
 	{
 		// This follows the same rule as the other Construct: a null target is skipped, and a
 		// throwing copy sends the slot to delete.
-		h* ptr = _Ptr;
-		void* cpblk = _Ptr;
 		bool flag = false;
 		try
 		{
@@ -475,7 +470,7 @@ internal partial class Module1
 		{
 			if (!flag)
 			{
-				Module1.delete(ptr, cpblk);
+				Module1.delete(_Ptr, _Ptr);
 			}
 		}
 	}
@@ -647,8 +642,7 @@ internal partial class Module1
 	internal unsafe static void SetImeClientWrapper(IGoingServerServices* t)
 	{
 		// A new wrapper is created on every call and replaces the status form's previous one.
-		GOImeClientClrWrapperImpl imeClientClrWrapper = new GOImeClientClrWrapperImpl(t);
-		UIWrapperBase<IMEStatusForm>.Instance().SetGOImeClientClrWrapper(imeClientClrWrapper);
+		UIWrapperBase<IMEStatusForm>.Instance().SetGOImeClientClrWrapper(new GOImeClientClrWrapperImpl(t));
 	}
 
 	[return: MarshalAs(UnmanagedType.U1)]
@@ -867,8 +861,7 @@ internal partial class Module1
 	{
 		// The handle starts with a null target. SetHandleTarget later stores the failure message
 		// that GetHandleTarget reads back.
-		IntPtr intPtr = (IntPtr)GCHandle.Alloc(null);
-		*(void**)t = intPtr.ToPointer();
+		*(void**)t = ((IntPtr)GCHandle.Alloc(null)).ToPointer();
 		return t;
 	}
 
@@ -877,8 +870,7 @@ internal partial class Module1
 	{
 		// After Free, the slot is zeroed so the stale handle value cannot be read back. Freeing
 		// the same slot twice is therefore not allowed.
-		IntPtr intPtr = new IntPtr(*(void**)t);
-		GCHandle gcHandle = (GCHandle)intPtr;
+		GCHandle gcHandle = (GCHandle)new IntPtr(*(void**)t);
 		gcHandle.Free();
 		*(long*)t = 0L;
 	}
@@ -886,8 +878,7 @@ internal partial class Module1
 	[DebuggerStepThrough]
 	internal unsafe static be* SetHandleTarget(be* x, string t)
 	{
-		IntPtr intPtr = new IntPtr(*(void**)x);
-		GCHandle gcHandle = (GCHandle)intPtr;
+		GCHandle gcHandle = (GCHandle)new IntPtr(*(void**)x);
 		// This replaces any earlier message, so only the most recent stage's text is kept.
 		gcHandle.Target = t;
 		return x;
@@ -895,8 +886,7 @@ internal partial class Module1
 
 	internal unsafe static string GetHandleTarget(be* t)
 	{
-		IntPtr intPtr = new IntPtr(*(void**)t);
-		GCHandle gcHandle = (GCHandle)intPtr;
+		GCHandle gcHandle = (GCHandle)new IntPtr(*(void**)t);
 		return (string)gcHandle.Target;
 	}
 
@@ -908,8 +898,7 @@ internal partial class Module1
 		// turned back into its GCHandle.
 		if (Module1.s_atExitLockHandle != null)
 		{
-			IntPtr value = new IntPtr(Module1.s_atExitLockHandle);
-			result = (ValueType)GCHandle.FromIntPtr(value);
+			result = GCHandle.FromIntPtr(new IntPtr(Module1.s_atExitLockHandle));
 		}
 		else
 		{
@@ -933,7 +922,7 @@ internal partial class Module1
 		if (!Module1.IsAtExitLockInitialized())
 		{
 			object o = new object();
-			Module1.s_atExitLockHandle = (void*)0L;
+			Module1.s_atExitLockHandle = null;
 			Module1.pc(o);
 			Module1.s_atExitLockRefCount = 0;
 		}
@@ -970,8 +959,7 @@ internal partial class Module1
 			// 256 bytes hold 32 eight-byte function pointers, hence the size of 32. Begin equal to
 			// end marks an empty exit list. The pointer is stored encoded and must be decoded
 			// before use.
-			IntPtr intPtr = Marshal.AllocHGlobal(256);
-			Module1.hx = (delegate*<void>*)Module1._encode_pointer(intPtr.ToPointer());
+			Module1.hx = (delegate*<void>*)Module1._encode_pointer(Marshal.AllocHGlobal(256).ToPointer());
 			Module1.hy = Module1.hx;
 			Module1.hw = 32uL;
 			result = 1;
@@ -986,8 +974,7 @@ internal partial class Module1
 		// list was allocated.
 		if (Module1.AcquireAtExitLock())
 		{
-			IntPtr intPtr = Marshal.AllocHGlobal(256);
-			Module1.__onexitbegin_app_domain = (delegate*<void>*)Module1._encode_pointer(intPtr.ToPointer());
+			Module1.__onexitbegin_app_domain = (delegate*<void>*)Module1._encode_pointer(Marshal.AllocHGlobal(256).ToPointer());
 			Module1.__onexitend_app_domain = Module1.__onexitbegin_app_domain;
 			Module1.__exit_list_size_app_domain = 32uL;
 		}
