@@ -433,20 +433,20 @@ internal partial class Module1
 
 	internal unsafe static void Construct(am* t, al* _Ptr, al* _Val)
 	{
-		// If construction throws, flag stays false and the finally block hands the slot to delete.
+		// If construction throws, constructed stays false and the finally block hands the slot to delete.
 		// A null _Ptr skips construction but still counts as success.
-		bool flag = false;
+		bool constructed = false;
 		try
 		{
 			if (_Ptr != null)
 			{
 				jr(_Ptr, _Val);
 			}
-			flag = true;
+			constructed = true;
 		}
 		finally
 		{
-			if (!flag)
+			if (!constructed)
 			{
 				Module1.delete(_Ptr, _Ptr);
 			}
@@ -457,18 +457,18 @@ internal partial class Module1
 	{
 		// This follows the same rule as the other Construct: a null target is skipped, and a
 		// throwing copy sends the slot to delete.
-		bool flag = false;
+		bool constructed = false;
 		try
 		{
 			if (_Ptr != null)
 			{
 				ConstructString(_Ptr, _Val);
 			}
-			flag = true;
+			constructed = true;
 		}
 		finally
 		{
-			if (!flag)
+			if (!constructed)
 			{
 				Module1.delete(_Ptr, _Ptr);
 			}
@@ -762,9 +762,9 @@ internal partial class Module1
 			// The decrement of hk is read before the callbacks run. That way op() runs only in the
 			// call that takes the count to zero. For example, two domains give a count of 2: the
 			// first unload leaves 1 and skips op(), and the second leaves 0 and calls it.
-			bool flag = Interlocked.Decrement(ref Module1.hk) == 0;
+			bool lastReference = Interlocked.Decrement(ref Module1.hk) == 0;
 			Module1._app_exit_callback();
-			if (flag)
+			if (lastReference)
 			{
 				Module1.op();
 			}
@@ -779,9 +779,9 @@ internal partial class Module1
 		{
 			// This uses the same count-then-callback order as DomainUnload. The failed load
 			// releases its reference, and op() runs only if this was the last one.
-			bool flag = Interlocked.Decrement(ref Module1.hk) == 0;
+			bool lastReference = Interlocked.Decrement(ref Module1.hk) == 0;
 			Module1.UninitializeAppDomain();
-			if (flag)
+			if (lastReference)
 			{
 				Module1.op();
 			}
@@ -802,16 +802,16 @@ internal partial class Module1
 	[ReliabilityContract(Consistency.WillNotCorruptState, Cer.Success)]
 	internal unsafe static void Initialize(LanguageSupport* t)
 	{
-		// flag records whether hk was incremented. The catch blocks use it to decide whether
+		// incremented records whether hk was incremented. The catch blocks use it to decide whether
 		// Cleanup must undo that increment before rethrowing.
-		bool flag = false;
+		bool incremented = false;
 		RuntimeHelpers.PrepareConstrainedRegions();
 		try
 		{
 			Module1.SetHandleTarget((be*)t, "The C++ module failed to load.\n");
 			// The increment sits in a finally block of an empty try inside a constrained region. A
-			// thread abort therefore cannot land between the increment and setting flag, so the
-			// count and flag always agree.
+			// thread abort therefore cannot land between the increment and setting incremented, so
+			// the count and incremented always agree.
 			RuntimeHelpers.PrepareConstrainedRegions();
 			try
 			{
@@ -819,7 +819,7 @@ internal partial class Module1
 			finally
 			{
 				Interlocked.Increment(ref Module1.hk);
-				flag = true;
+				incremented = true;
 			}
 			// Any exception from here on is turned into a module-load exception. Its text is the
 			// message last stored with SetHandleTarget.
@@ -827,7 +827,7 @@ internal partial class Module1
 		}
 		catch (Exception ex)
 		{
-			if (flag)
+			if (incremented)
 			{
 				Module1.Cleanup(t, ex);
 			}
@@ -837,7 +837,7 @@ internal partial class Module1
 		}
 		catch
 		{
-			if (flag)
+			if (incremented)
 			{
 				Module1.Cleanup(t, null);
 			}
