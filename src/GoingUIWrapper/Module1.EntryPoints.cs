@@ -56,24 +56,24 @@ internal partial class Module1
         UiLayer.Instance.UIManager.Activate();
     }
 
-    internal static unsafe void SetCandidates(char* t)
+    internal static unsafe void SetCandidates(char* candidates)
     {
-        if (t != null)
+        if (candidates != null)
         {
             // Scans to the terminating zero only to learn whether the string is empty; candidates
             // are pushed only when at least one character precedes it, so a null or empty list
             // leaves the current candidates unchanged.
-            char* v1 = t;
-            if (*v1 != 0)
+            char* end = candidates;
+            if (*end != 0)
             {
                 do
                 {
-                    v1++;
-                } while (*v1 != 0);
+                    end++;
+                } while (*end != 0);
             }
-            if (v1 - t != 0)
+            if (end - candidates != 0)
             {
-                UIWrapperBase<IMECandidateFormController>.Instance().SetCandidates(new string(t));
+                UIWrapperBase<IMECandidateFormController>.Instance().SetCandidates(new string(candidates));
             }
         }
     }
@@ -98,14 +98,14 @@ internal partial class Module1
         return UIWrapperBase<IMEStatusForm>.IsInitialized();
     }
 
-    internal static void SetStatusWindowInitialized([MarshalAs(UnmanagedType.U1)] bool t)
+    internal static void SetStatusWindowInitialized([MarshalAs(UnmanagedType.U1)] bool isInitialized)
     {
-        UIWrapperBase<IMEStatusForm>.SetIsInitialized(t);
+        UIWrapperBase<IMEStatusForm>.SetIsInitialized(isInitialized);
     }
 
-    internal static void SetStatusWindowLocation(int t, int x)
+    internal static void SetStatusWindowLocation(int x, int y)
     {
-        UIWrapperBase<IMEStatusForm>.Instance().RequestSetLocation(t, x);
+        UIWrapperBase<IMEStatusForm>.Instance().RequestSetLocation(x, y);
     }
 
     internal static void ShowStatusWindowIfHidden()
@@ -142,10 +142,10 @@ internal partial class Module1
         UIWrapperBase<IMEStatusForm>.Instance().Hide();
     }
 
-    internal static unsafe void SetServerServices(IGoingServerServices* t)
+    internal static unsafe void SetServerServices(IGoingServerServices* serverServices)
     {
         // Each call wraps the server services pointer in a new wrapper and hands it to the status
         // window.
-        UIWrapperBase<IMEStatusForm>.Instance().SetGOImeClientClrWrapper(new GOImeClientClrWrapperImpl(t));
+        UIWrapperBase<IMEStatusForm>.Instance().SetGOImeClientClrWrapper(new GOImeClientClrWrapperImpl(serverServices));
     }
 }

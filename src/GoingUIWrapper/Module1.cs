@@ -475,14 +475,14 @@ internal partial class Module1
 		}
 	}
 
-	internal static void SetCompCaretX(int t)
+	internal static void SetCompCaretX(int index)
 	{
-		UIWrapperBase<IMECompRichForm>.Instance().SetCaretX(t);
+		UIWrapperBase<IMECompRichForm>.Instance().SetCaretX(index);
 	}
 
-	internal static void SetCompHighlight(int t, int x)
+	internal static void SetCompHighlight(int start, int length)
 	{
-		UIWrapperBase<IMECompRichForm>.Instance().SetHighlight(t, x);
+		UIWrapperBase<IMECompRichForm>.Instance().SetHighlight(start, length);
 	}
 
 	internal static void ShowCompWindow()
@@ -585,9 +585,9 @@ internal partial class Module1
 		UIWrapperBase<IMENotifyController>.Instance();
 	}
 
-	internal unsafe static void SetNotifyString(char* t)
+	internal unsafe static void SetNotifyString(char* notify)
 	{
-		UIWrapperBase<IMENotifyController>.Instance().SetNotifyStr(new string(t));
+		UIWrapperBase<IMENotifyController>.Instance().SetNotifyStr(new string(notify));
 	}
 
 	[return: MarshalAs(UnmanagedType.U1)]
@@ -596,14 +596,14 @@ internal partial class Module1
 		return UIWrapperBase<IMEStatusForm>.IsInitialized();
 	}
 
-	internal static void SetStatusFormInitialized([MarshalAs(UnmanagedType.U1)] bool t)
+	internal static void SetStatusFormInitialized([MarshalAs(UnmanagedType.U1)] bool isInitialized)
 	{
-		UIWrapperBase<IMEStatusForm>.SetIsInitialized(t);
+		UIWrapperBase<IMEStatusForm>.SetIsInitialized(isInitialized);
 	}
 
-	internal static void SetStatusLocation(int t, int x)
+	internal static void SetStatusLocation(int x, int y)
 	{
-		UIWrapperBase<IMEStatusForm>.Instance().RequestSetLocation(t, x);
+		UIWrapperBase<IMEStatusForm>.Instance().RequestSetLocation(x, y);
 	}
 
 	internal static void ShowStatusFormIfHidden()
@@ -639,10 +639,10 @@ internal partial class Module1
 		UIWrapperBase<IMEStatusForm>.Instance().Hide();
 	}
 
-	internal unsafe static void SetImeClientWrapper(IGoingServerServices* t)
+	internal unsafe static void SetImeClientWrapper(IGoingServerServices* serverServices)
 	{
 		// A new wrapper is created on every call and replaces the status form's previous one.
-		UIWrapperBase<IMEStatusForm>.Instance().SetGOImeClientClrWrapper(new GOImeClientClrWrapperImpl(t));
+		UIWrapperBase<IMEStatusForm>.Instance().SetGOImeClientClrWrapper(new GOImeClientClrWrapperImpl(serverServices));
 	}
 
 	[return: MarshalAs(UnmanagedType.U1)]
@@ -876,11 +876,11 @@ internal partial class Module1
 	}
 
 	[DebuggerStepThrough]
-	internal unsafe static be* SetHandleTarget(be* x, string t)
+	internal unsafe static be* SetHandleTarget(be* x, string message)
 	{
 		GCHandle gcHandle = (GCHandle)new IntPtr(*(void**)x);
 		// This replaces any earlier message, so only the most recent stage's text is kept.
-		gcHandle.Target = t;
+		gcHandle.Target = message;
 		return x;
 	}
 
