@@ -2,11 +2,11 @@
  * Stand-in for kernel32.dll (Windows), built into bin/libkernel32.so, where Mono resolves
  * "kernel32" (Mono's own config sends "kernel32.dll" to its internal table, so an assembly that
  * imports "kernel32.dll" maps it here in its .dll.config). Only the functions that the parts call:
- *   GetPrivateProfileStringW, WritePrivateProfileStringW  (005 CWfxIni: Update.ini)
+ *   GetPrivateProfileStringW, WritePrivateProfileStringW  (IQ_ProductUpdate's CWfxIni: Update.ini)
  *   CreateFileMappingA, OpenFileMappingA, MapViewOfFile, UnmapViewOfFile, CloseHandle,
- *   GetLastError                                          (005 CWfxMemMap: named shared memory)
- *   GetWindowsDirectoryA, GetSystemDirectoryA             (005 AppPath)
- *   GetCurrentThreadId                                    (006 Module1)
+ *   GetLastError                                          (IQ_ProductUpdate's CWfxMemMap: named shared memory)
+ *   GetWindowsDirectoryA, GetSystemDirectoryA             (IQ_ProductUpdate's AppPath)
+ *   GetCurrentThreadId                                    (GoingUIWrapper's Module1)
  *
  * Mono passes a VB Declare's ByVal String (VBByRefStr) as a UTF-8 char*, for Declare Unicode
  * too, and reads the caller's buffer back from those bytes; so every string here is UTF-8.

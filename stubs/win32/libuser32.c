@@ -1,8 +1,8 @@
 /*
  * Stand-in for user32.dll (Windows), built into bin/libuser32.so, where Mono resolves "user32".
  * Only the functions that the parts call:
- *   IsWindow, SendMessageA  (005 AppMain: one copy of the updater closes the other)
- *   LoadKeyboardLayout      (004 Program: SetGoingQuickKey)
+ *   IsWindow, SendMessageA  (IQ_ProductUpdate's AppMain: one copy of the updater closes the other)
+ *   LoadKeyboardLayout      (Go9ManualAddIme's Program: SetGoingQuickKey)
  *
  * Windows here are Mono Windows Forms windows on the X server named by DISPLAY; a window's handle
  * (Form.Handle) is its X window id. Mono's X11 driver turns a ClientMessage of its atom
