@@ -18,7 +18,7 @@ Public Class Form_Down
     Private WithEvents m_TimerAnim As Timer
     Private WithEvents m_TimerCheckReader As Timer
 
-    Private Sub Form_Main_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub Form_Down_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         m_UpdateDir = AppPath.g_AppPath & "\Update"
         m_UpdateLog = AppPath.g_AppPath & "\IQ_ProductUpdate.Log"
         m_UpdateLst = AppPath.g_AppPath & "\IQ_ProductUpdate.Lst"
@@ -50,7 +50,7 @@ Public Class Form_Down
         End If
     End Sub
 
-    Private Sub Form_Main_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub Form_Down_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Trace.WriteLine("IQ_ProductUpdate : [Down_Form] m_AllowExit : " & m_AllowExit.ToString)
         DumpTraceVarsInfo("[Down_Form]")
         'Don't remove
