@@ -83,8 +83,8 @@ Public Class Form_Down
 
     Protected Overrides Sub WndProc(ByRef Msg As System.Windows.Forms.Message)
         Select Case Msg.Msg
-            Case 1025
-                If Msg.WParam = 2000 Then
+            Case WM_USER + 1
+                If Msg.WParam = CLOSE_ID Then
                     m_CheckList = False
                     CloseNoHide()
                     End

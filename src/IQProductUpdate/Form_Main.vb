@@ -83,8 +83,8 @@ Public Class Form_Main
     ''' </summary>
     Protected Overrides Sub WndProc(ByRef Msg As System.Windows.Forms.Message)
         Select Case Msg.Msg
-            Case 1025
-                If Msg.WParam = CType(2000, IntPtr) Then
+            Case WM_USER + 1
+                If Msg.WParam = CType(CLOSE_ID, IntPtr) Then
                     ' Clearing the flag first matters: Me.Close() reports UserClosing, and
                     ' FormClosing would cancel it while a check is marked running.
                     m_Checking = False
