@@ -23,8 +23,8 @@ Module AppMain
             If (sArgs.Length <> 0) Then
                 If (LCase(sArgs(0)) = "/q") Then
                     ' With /q first, this second copy asks the running one to close through the
-                    ' "IQ_ProductUpdate-" map, the same name as MAPNAME_UPDATE.
-                    CloseApp("IQ_ProductUpdate" & "-")
+                    ' MAPNAME_UPDATE map ("IQ_ProductUpdate-").
+                    CloseApp(MAPNAME_UPDATE)
                 End If
             End If
             ' Kill ends the process at once, so a second copy never reads its switches or opens a

@@ -34,7 +34,7 @@ Public Class Form_Down
         LVX.Columns(0).Width = LVX.Width - 4
 
         '15.Nov.2012 Auto Shutdown after install
-        If g_MemMap.Attach("IQ_ProductUpdate-", 40) = 0 Then
+        If g_MemMap.Attach(MAPNAME_UPDATE, 40) = 0 Then
             g_MemMap.SetSz(CInt(Me.Handle), 40)
         End If
         g_MemMap.CloseMap()
@@ -354,8 +354,8 @@ Public Class Form_Down
 
                 '2.DEC.2012
                 If CheckReader() Then
-                    CloseApp("ProductUpdate-O-")
-                    CloseApp("ProductUpdate-M-")
+                    CloseApp(MAPNAME_READER_OPEN)
+                    CloseApp(MAPNAME_READER_MAIN)
                     '2012.11.14
                     m_TimerCheckReader = New Timer
                     With m_TimerCheckReader

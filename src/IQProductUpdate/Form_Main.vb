@@ -49,7 +49,7 @@ Public Class Form_Main
 
         ' The window handle is written as a decimal string only when Attach returns 0. The map is
         ' closed either way.
-        If AppVars.g_MemMap.Attach("IQ_ProductUpdate-", 40) = 0 Then
+        If AppVars.g_MemMap.Attach(AppVars.MAPNAME_UPDATE, 40) = 0 Then
             AppVars.g_MemMap.SetSz(CStr(CInt(Me.Handle)), 40)
         End If
         AppVars.g_MemMap.CloseMap()
