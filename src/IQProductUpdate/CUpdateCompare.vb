@@ -6,9 +6,6 @@ Public Class CUpdateCompare
     ''' Letter case is ignored, so "abc" and "ABC" compare equal.
     ''' </summary>
     Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements System.Collections.IComparer.Compare
-        Dim Text1 As String = CType(x, String)
-        Dim Text2 As String = CType(y, String)
-
         Return ComparerX.Compare(x, y)
     End Function
 End Class
