@@ -91,7 +91,7 @@ Module AppMain
             ' SupportBit 64 give "5264".
             MainVer = VerInfo.Version.ToString & VerInfo.SubVersion.ToString & VerInfo.SupportBit.ToString
             Dim strRevision As String
-            strRevision = VerInfo.Reversion.ToString()
+            strRevision = VerInfo.Revision.ToString()
 
             g_UpdateUrl = g_UpdateUrl.Replace("$MainVeresion$", MainVer)
             g_UpdateUrl = g_UpdateUrl.Replace("$Revision$", strRevision)

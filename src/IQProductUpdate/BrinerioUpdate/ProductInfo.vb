@@ -10,7 +10,7 @@ Public Class ProductInfo
         Dim Version As Integer
         Dim SubVersion As Integer
         Dim SupportBit As Integer
-        Dim Reversion As Integer
+        Dim Revision As Integer
     End Structure
 
     ''' <summary>
@@ -21,7 +21,7 @@ Public Class ProductInfo
     End Function
 
     ''' <summary>
-    ''' "5.2.64.3" gives Version 5, SubVersion 2, SupportBit 64 and Reversion 3; missing parts are 0.
+    ''' "5.2.64.3" gives Version 5, SubVersion 2, SupportBit 64 and Revision 3; missing parts are 0.
     ''' </summary>
     Public Shared Function VersionParser(ByVal Text As String) As VersionInformation
         Dim Part() As String = (Text & "...").Split("."c)
@@ -29,7 +29,7 @@ Public Class ProductInfo
         VerInfo.Version = Val(Part(0))
         VerInfo.SubVersion = Val(Part(1))
         VerInfo.SupportBit = Val(Part(2))
-        VerInfo.Reversion = Val(Part(3))
+        VerInfo.Revision = Val(Part(3))
         Return VerInfo
     End Function
 End Class
