@@ -11,7 +11,7 @@ Module AppMain
         Dim MainVer As String
         Dim AppProc() As Process
 
-        Dim BC As String
+        Dim SzArg As String
         Application.EnableVisualStyles()
 
         g_AppPath = Application.StartupPath
@@ -37,22 +37,22 @@ Module AppMain
         ' Switches match without regard to case, and unknown ones are ignored. /q ends the program
         ' where it is met, so switches after it are never read.
         For X = 0 To (sArgs.Length - 1)
-            BC = LCase(sArgs(X))
+            SzArg = LCase(sArgs(X))
 
-            If (BC = "/skipdatetime") Then
+            If (SzArg = "/skipdatetime") Then
                 g_SkipDateTimeCheckMode = True
                 g_TrayMode = True
-            ElseIf (BC = "/self") Then
+            ElseIf (SzArg = "/self") Then
                 g_SelfMode = True
-            ElseIf (BC = "/t") Then
+            ElseIf (SzArg = "/t") Then
                 g_TrayMode = True
-            ElseIf (BC = "/q") Then
+            ElseIf (SzArg = "/q") Then
                 End
-            ElseIf (BC = "/u") Then
+            ElseIf (SzArg = "/u") Then
                 m_SelfUpdate = True
-            ElseIf (BC = "/nac") Then
+            ElseIf (SzArg = "/nac") Then
                 g_NoAutoCheckConn = True
-            ElseIf (BC = "/dj") Then
+            ElseIf (SzArg = "/dj") Then
                 AutoRun = True
                 ' /dj refuses to start while a reader window is found through either reader map.
                 If (CheckReader()) Then
