@@ -58,13 +58,13 @@ Public Class CWfxIni
             m_INIFName = value
             Dim SzPath As String
             Dim sr As StreamWriter
-            Dim Xstr = My.Computer.FileSystem
+            Dim FileSys = My.Computer.FileSystem
             '檢查資料中的對應名稱是否存在
-            If (Not Xstr.FileExists(m_INIFName)) Then
+            If (Not FileSys.FileExists(m_INIFName)) Then
                 ' A missing file is created empty with a UTF-16 byte order mark. If its folder is
                 ' missing, nothing is created.
-                SzPath = Xstr.GetParentPath(m_INIFName)
-                If Xstr.DirectoryExists(SzPath) Then
+                SzPath = FileSys.GetParentPath(m_INIFName)
+                If FileSys.DirectoryExists(SzPath) Then
                     ' 此檔案不存在-->寫入檔案
                     sr = New StreamWriter(m_INIFName, False, Encoding.Unicode) : sr.Close()
                 End If
@@ -74,12 +74,12 @@ Public Class CWfxIni
                     ' A file detected as ASCII, including an empty one, is read in the ANSI code
                     ' page, as the profile functions read it, and rewritten as UTF-16 with the same
                     ' text so later writes through the W functions stay UTF-16.
-                    Dim sTmp = Xstr.ReadAllText(m_INIFName, Encoding.Default)
+                    Dim sTmp = FileSys.ReadAllText(m_INIFName, Encoding.Default)
                     sr = New StreamWriter(m_INIFName, False, Encoding.Unicode) : sr.Write(sTmp)
                     sr.Close()
                 End If
             End If
-            Xstr = Nothing
+            FileSys = Nothing
         End Set
     End Property
     ''' <summary>
