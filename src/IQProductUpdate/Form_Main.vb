@@ -113,8 +113,8 @@ Public Class Form_Main
     ''' at 320, and turns again below 0. The position advances even while hidden.
     ''' </summary>
     Private Sub Timer_Conn_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer_Conn.Tick
-        Dim exVal As Integer
-        exVal = 20
+        Dim ImgStep As Integer
+        ImgStep = 20
         If m_ImgID = 0 Then
             If Me.Visible Then
                 With Panel_Prg.CreateGraphics()
@@ -122,7 +122,7 @@ Public Class Form_Main
                     .Dispose()
                 End With
             End If
-            m_ImgX = m_ImgX + exVal
+            m_ImgX = m_ImgX + ImgStep
             If m_ImgX > Me.Width - 100 Then m_ImgID = 1
         Else
             If Me.Visible Then
@@ -131,7 +131,7 @@ Public Class Form_Main
                     .Dispose()
                 End With
             End If
-            m_ImgX = m_ImgX - exVal
+            m_ImgX = m_ImgX - ImgStep
             If m_ImgX < 0 Then m_ImgID = 0
         End If
     End Sub
