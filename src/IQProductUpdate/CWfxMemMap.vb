@@ -54,12 +54,10 @@ Public Class CWfxMemMap
         m_MapAddr = 0
     End Sub
     Public Sub CloseMap()
-        Dim iMAP As Object
         Dim R As Integer
         ' This unmaps the view only; the mapping handle stays open until Detach.
         If m_MapAddr <> 0 Then
-            iMAP = m_MapAddr.ToInt32
-            R = UnmapViewOfFile(iMAP)
+            R = UnmapViewOfFile(m_MapAddr.ToInt32)
             m_MapAddr = 0
         End If
     End Sub
@@ -87,14 +85,13 @@ Public Class CWfxMemMap
     ''' </summary>
     Public Function Attach(ByVal MapName As String, ByVal MapLen As Integer) As Integer
         Dim SzBlank As String
-        Dim tmp As IntPtr = IntPtr.Zero
         m_MapLen = MapLen
         m_MapName = MapName
         m_MapHd = OpenFileMapping(FILE_MAP_ALL_ACCESS, 0, m_MapName)
         If m_MapHd = 0 Then
             ' The block is backed by the paging file. The extra 40 bytes cover the length prefix
             ' and terminator, so MapLen 100 reserves 140 bytes.
-            m_MapHd = CreateFileMapping(INVALID_HANDLE_VALUE, tmp, PAGE_READWRITE, 0, MapLen + 40, m_MapName)
+            m_MapHd = CreateFileMapping(INVALID_HANDLE_VALUE, IntPtr.Zero, PAGE_READWRITE, 0, MapLen + 40, m_MapName)
             If m_MapHd <> 0 Then
                 ' A size of 0 maps the whole block.
                 m_MapAddr = MapViewOfFile(m_MapHd.ToInt32, FILE_MAP_ALL_ACCESS, 0, 0, 0)
