@@ -3,7 +3,7 @@ Imports System.Text
 Imports System.Threading
 Imports IQ_ProductUpdate
 
-' The job tests start bin/IQ_ProductUpdate.exe under Mono from a copy in a temporary install folder,
+' The program tests start bin/IQ_ProductUpdate.exe under Mono from a copy in a temporary install folder,
 ' with its own HOME and machine registry, against an HttpListener on 127.0.0.1, and answer its
 ' dialogs with Return through xdotool (the test run is under Xvfb).
 Public Class IQ_ProductUpdateTests
@@ -152,7 +152,7 @@ Public Class IQ_ProductUpdateTests
         Assert.Equal("b2" & vbCrLf & "C3" & vbCrLf & "Z9" & vbCrLf, List.CheckID_ListSz)
     End Sub
 
-    ' ---- the jobs, through the program ----
+    ' ---- the start modes, through the program ----
 
     Private Declare Function setns Lib "libc" (Fd As Integer, NsType As Integer) As Integer
 
